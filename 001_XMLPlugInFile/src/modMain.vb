@@ -19,9 +19,9 @@ Module modMain
                 ZenleLixXDir = ZenleLixXDir & " " & args(i)
             Next
             ZenleLixXDir = Trim(ZenleLixXDir)
-            ' A trailing backslash is dropped because the manifest appends
-            ' "\NordeRel.dll" to this path. A lone "\" is kept, since Len must exceed 1.
-            If Len(ZenleLixXDir) > 1 AndAlso Right(ZenleLixXDir, 1) = "\" Then
+            ' A trailing backslash (or the platform's own separator) is dropped because the manifest
+            ' appends "\NordeRel.dll" to this path. A lone "\" is kept, since Len must exceed 1.
+            If Len(ZenleLixXDir) > 1 AndAlso (Right(ZenleLixXDir, 1) = "\" OrElse Right(ZenleLixXDir, 1) = IO.Path.DirectorySeparatorChar) Then
                 ZenleLixXDir = Mid(ZenleLixXDir, 1, Len(ZenleLixXDir) - 1)
             End If
         Else
@@ -68,7 +68,7 @@ Module modMain
                 FullPath = FullPath & "\Autodesk\Revit\Addins\2019\CydeRen.addin"
                 ' False overwrites any existing manifest, so running the tool again replaces it
                 ' instead of adding duplicate entries.
-                Dim sw As New System.IO.StreamWriter(Trim(FullPath), False, New System.Text.UnicodeEncoding)
+                Dim sw As New System.IO.StreamWriter(Trim(FullPath), False, New System.Text.UTF8Encoding)
                 Console.WriteLine(" >>   " & FullPath)
                 sw.WriteLine("<?xml version=" + Chr(34) + "1.0" + Chr(34) + " encoding=" + Chr(34) + "utf-8" + Chr(34) + " standalone=" + Chr(34) + "no" + Chr(34) + "?>")
                 sw.WriteLine("<RevitAddIns>")
@@ -77,7 +77,7 @@ Module modMain
                 ' Each command block has its own AddInId and FullClassName. The four AddInIds must
                 ' stay distinct and unchanged between installs.
                 sw.WriteLine("  <AddInId>CB874490-D764-4B85-8A5F-D5C5B9D1107A</AddInId>")
-                sw.WriteLine("  <FullClassName>NordeRel.Class1</FullClassName>")
+                sw.WriteLine("  <FullClassName>NordeRel.ExportNewEtabsCommand</FullClassName>")
                 sw.WriteLine("  <Text>Export to Create New ETABS SAFE or SAP2000 Model...</Text>")
                 sw.WriteLine("  <VisibilityMode>NotVisibleWhenNoActiveDocument</VisibilityMode>")
                 sw.WriteLine("  <VisibilityMode>NotVisibleInFamily</VisibilityMode>")
@@ -89,7 +89,7 @@ Module modMain
                 sw.WriteLine("<AddIn Type=" & Chr(34) & "Command" & Chr(34) & ">")
                 sw.WriteLine("  <Assembly>" & DirPath & "\NordeRel.dll</Assembly>")
                 sw.WriteLine("  <AddInId>C3BC807D-0BEA-4971-B69B-B49796120995</AddInId>")
-                sw.WriteLine("  <FullClassName>NordeRel.Class5</FullClassName>")
+                sw.WriteLine("  <FullClassName>NordeRel.ExportEtabsCommand</FullClassName>")
                 sw.WriteLine("  <Text>Export to Update Existing ETABS SAFE or SAP2000 Model...</Text>")
                 sw.WriteLine("  <VisibilityMode>NotVisibleWhenNoActiveDocument</VisibilityMode>")
                 sw.WriteLine("  <VisibilityMode>NotVisibleInFamily</VisibilityMode>")
@@ -113,7 +113,7 @@ Module modMain
                 sw.WriteLine("<AddIn Type=" & Chr(34) & "Command" & Chr(34) & ">")
                 sw.WriteLine("  <Assembly>" & DirPath & "\NordeRel.dll</Assembly>")
                 sw.WriteLine("  <AddInId>ECC8D01F-5175-4b9e-85BB-F7290E639050</AddInId>")
-                sw.WriteLine("  <FullClassName>NordeRel.Class2</FullClassName>")
+                sw.WriteLine("  <FullClassName>NordeRel.UpdateRevitFromEtabsCommand</FullClassName>")
                 sw.WriteLine("  <Text>Import to Update Existing Revit Project from ETABS SAFE or SAP2000...</Text>")
                 sw.WriteLine("  <VisibilityMode>NotVisibleWhenNoActiveDocument</VisibilityMode>")
                 sw.WriteLine("  <VisibilityMode>NotVisibleInFamily</VisibilityMode>")
