@@ -12,6 +12,13 @@ Imports System.IO
 Public Class ExportEtabsCommand
     Implements IExternalCommand
 
+    ''' <summary>True: export to update an existing model; ExportNewEtabsCommand exports to create a new one.</summary>
+    Protected Overridable ReadOnly Property UpdateEtabsModel As Boolean
+        Get
+            Return True
+        End Get
+    End Property
+
     Public Function Execute( _
                 ByVal commandData As Autodesk.Revit.UI.ExternalCommandData, _
                 ByRef message As String, _
@@ -30,6 +37,7 @@ Public Class ExportEtabsCommand
             Dim HasSelection As Boolean
             Dim EXRFileName As String
             Dim FileNo As Integer
+            Dim Title As String = If(UpdateEtabsModel, "Export to Update Existing ETABS SAFE or SAP2000 Model", "Export to Create New ETABS SAFE or SAP2000 Model")
 
             SetRevitApplication(commandData.Application)
             If (Not CheckMatchingRevitVersion(commandData)) Then Return Autodesk.Revit.UI.Result.Failed
@@ -83,7 +91,7 @@ Public Class ExportEtabsCommand
                     t.Start()
 
                     oForm = New frmOptions
-                    oForm.Text = "Export to Update Existing ETABS SAFE or SAP2000 Model"
+                    oForm.Text = Title
                     oForm.mAllElements = AllElements
                     oForm.mSelectedElements = SelectedElements
                     oForm.chkSelection.Checked = DoRevitSelectedItemsOnly
@@ -103,18 +111,18 @@ Public Class ExportEtabsCommand
                     Else
                         LogFileName = IO.Path.ChangeExtension(docPath, "EXRlog")
                     End If
-                    OpenLogFile(Nothing, docPath, "exported to update ETABS, SAFE, or SAP20000 model")
+                    OpenLogFile(Nothing, docPath, If(UpdateEtabsModel, "exported to update", "exported to create new") & " ETABS, SAFE, or SAP20000 model")
 
                     OpenXMLFile()
 
                     sForm = New FrmStatus
                     sForm.mDoingImport = False
-                    sForm.mUpdateEtabsModel = True
+                    sForm.mUpdateEtabsModel = UpdateEtabsModel
                     ' A selection-only export gives the status form just the selected ids;
                     ' otherwise it gets every element.
                     sForm.mElements = If(DoRevitSelectedItemsOnly, SelectedElements, AllElements)
                     sForm.m_AutodeskModel = AutoDeskModel
-                    sForm.Text = "Export to Update Existing ETABS SAFE or SAP2000 Model"
+                    sForm.Text = Title
                     sForm.ShowDialog()
                     sForm.Dispose()
                     ' From here on the log and XML files are open. Each exit closes the log,
@@ -151,7 +159,7 @@ Public Class ExportEtabsCommand
             AutoDeskModel.Version = "2019.0"
             AutoDeskModel.IsRevitModelAvailable = -1
             AutoDeskModel.ModelAvailable = -1
-            AutoDeskModel.IsUpdatingETABSModel = -1
+            AutoDeskModel.IsUpdatingETABSModel = CInt(UpdateEtabsModel)
             ' In VB, CInt(True) is -1 and CInt(False) is 0, the same encoding as the -1 flags
             ' above.
             AutoDeskModel.SelectedObjectOnly = CInt(DoRevitSelectedItemsOnly)
@@ -194,7 +202,7 @@ Public Class ExportEtabsCommand
         Catch ex As Exception
             ' The outer handler still closes the log and XML files and releases the licence.
             ' It returns Succeeded even after an error.
-            OverAllGlobalError(ex, "update ETABS SAFE or SAP2000 model")
+            OverAllGlobalError(ex, If(UpdateEtabsModel, "update", "create new") & " ETABS SAFE or SAP2000 model")
             CloseLogFile()
             WriteXMLElements()
             CloseXMLFile()

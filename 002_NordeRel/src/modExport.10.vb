@@ -10,12 +10,6 @@ Imports System.Windows.Forms
 Imports System.Collections.Generic
 
 Partial Module modExport
-    Friend NumberRevitProjectArcs As Integer
-    Friend NumberRevitProjectMaterials As Integer
-    Friend RevitProjectArcs() As rvtArcs
-    Friend MaxRevitArcs As Integer
-    Friend MaxRevitMaterials As Integer
-
 
     Private Function ExportOneMaterialFromFamilyInstanceAndModel(ByVal famInstance As FamilyInstance, ByVal model As AnalyticalModel,
                                                                  ByRef materialType As StructuralAssetClass) As Integer
@@ -122,7 +116,7 @@ Partial Module modExport
         Dim mids As ICollection(Of ElementId) = famInstance.Symbol.GetMaterialIds(False)
 
         If mids IsNot Nothing Then
-            For Each mid In mids
+            For Each mid As ElementId In mids
                 If CheckValidMaterialElementId(mid) Then Return mid
             Next mid
         End If

@@ -5,10 +5,6 @@ Imports Autodesk.Revit.DB.Structure
 
 Partial Module modExport
 
-    Friend NumberRevitProjectLoadCases As Integer
-    Friend RevitProjectLoadCases() As modVer3.rvtLoadCases
-    Friend MaxRevitLoadCases As Integer
-
     ''' <summary>
     ''' Every count is reset to zero and then recounted from the given ids, which are resolved in
     ''' the active document.

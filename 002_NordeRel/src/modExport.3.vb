@@ -10,26 +10,6 @@ Imports Autodesk.Revit.DB.Structure
 
 Partial Module modExport
 
-    Friend NumberRevitProjectLevels As Integer
-    Friend NumberRevitProjectLoadCombos As Integer
-    Friend NumberRevitProjectPointLoads As Integer
-    Friend NumberRevitProjectLineLoads As Integer
-    Friend NumberRevitProjectAreaLoads As Integer
-    ''' <summary>
-    ''' These arrays are 1-based: each counter is raised before its slot is written. They must be
-    ''' sized to at least Max plus one before export starts, and the counters reset to 0.
-    ''' </summary>
-    Friend RevitProjectLevels() As rvtLevels
-    Friend RevitProjectLoadCombos() As rvtLoadCombos
-    Friend RevitProjectPointLoads() As rvtPointLoads
-    Friend RevitProjectLineLoads() As rvtLineLoads
-    Friend RevitProjectAreaLoads() As rvtAreaLoads
-    Friend MaxRevitLevels As Integer
-    Friend MaxRevitLoadCombos As Integer
-    Friend MaxRevitPointLoads As Integer
-    Friend MaxRevitLineLoads As Integer
-    Friend MaxRevitAreaLoads As Integer
-
     Private Function ExportOnePointLoad(ByVal revitPointLoad As PointLoad) As Boolean
 
         If revitPointLoad Is Nothing Then

@@ -6,19 +6,6 @@ Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.DB.ExtensibleStorage
 
 Partial Module modExport
-    '
-    Friend NumberRevitProjectWalls As Integer
-    Friend NumberRevitProjectGrids As Integer
-    Friend NumberRevitProjectFloors As Integer
-    ' 
-    Friend RevitProjectWalls() As rvtWalls 'walls information
-    Friend RevitProjectGrids() As rvtGrids 'grid information
-    Friend RevitProjectFloors() As rvtFloors 'floors information
-    '
-    Friend MaxRevitWalls As Integer
-    Friend MaxRevitGrids As Integer
-    Friend MaxRevitFloors As Integer
-
     '   Get Wall information
     Private Function ExportOneWall(ByVal Wallx As Wall) As Boolean
         'returns true for successfull export

@@ -13,20 +13,6 @@ Imports REX.ContentGenerator.Families
 
 Partial Module modExport
 
-    Friend NumberRevitProjectLines As Integer
-    Friend RevitProjectLines() As rvtLines
-    Friend RevitProjectMaterials() As rvtMaterials
-
-    ''' <summary>
-    ''' This is the total shown in the progress message.
-    ''' </summary>
-    Friend MaxRevitLines As Integer
-    ''' <summary>
-    ''' This must be assigned before ExportOneFrameModel reaches the REX section path, where it is
-    ''' used without a check.
-    ''' </summary>
-    Dim rexConverter As RVTFamilyConverter
-
 
     Private Function ExportOneInPlaceFamilyModel(ByVal familyInstance As FamilyInstance) As Boolean
 

@@ -3,20 +3,6 @@ Imports REX.ContentGenerator.Families
 
 Partial Module modExport
 
-    Private RectangularSectionParameters As List(Of String)
-    Private PrecastRectangularSectionParameters As List(Of String)
-    Private PrecastRectangularCutEndSectionParameters As List(Of String)
-    Private SquareOrRoundSectionParameters As List(Of String)
-    Private RoundBarSectionParameters As List(Of String)
-    Private PlateSectionParameters As List(Of String)
-    Private PrecastDoubleTeeParameters As List(Of String)
-    Private PrecastDoubleTeesParameters As List(Of String)
-    Private PrecastLShapedTeeOrInvertedTeeParameters As List(Of String)
-    Private PrecastSingleTeeParameters As List(Of String)
-    Private PrecastSlabParameters As List(Of String)
-    Private RectangularWoodSectionParameters As List(Of String)
-    Private WoodOpenJoistSectionParameters As List(Of String)
-
     ''' <summary>
     ''' Returns the list of parameter names of a known Revit section family,
     ''' an empty list for a known family without parameters, or Nothing if the family is not known
@@ -24,8 +10,7 @@ Partial Module modExport
     ''' <param name="sectiontype"></param>
     Private Function IsKnownRevitSectionFamily(ByVal sectiontype As String) As List(Of String)
         ' Callers get the module's own lists, not copies, so a change made through one result
-        ' shows for every family mapped to that list. A list that has not yet been assigned comes
-        ' back as Nothing, which makes a known family look unknown.
+        ' shows for every family mapped to that list.
         Select Case sectiontype
             Case "C-CHANNEL-COLUMN", "DOUBLE C-CHANNEL-COLUMN", "HP-BEARING PILE-COLUMN", "HSS-HOLLOW STRUCTURAL SECTION-COLUMN", "HSS-ROUND HOLLOW STRUCTURAL SECTION-COLUMN", "L-ANGLE-COLUMN", "M-MISCELLANEOUS WIDE FLANGE-COLUMN", "PIPE-COLUMN", "WRF-WELDED REDUCED FLANGE-COLUMN", "WWF-WELDED WIDE FLANGE-COLUMN", "W-WIDE FLANGE-COLUMN"
                 ' A new list on each call, so this result is never shared.

@@ -7,11 +7,6 @@ Partial Module modExport
 
 #Region "Check Elements"
 
-    Private RectangularTubeSectionParameters As List(Of String)
-    Private RoundTubeSectionParameters As List(Of String)
-    Private SteelISectionParameters As List(Of String)
-    Private RexPrecastSingleTeeParameters As List(Of String)
-
     ''' <summary>Retrieve section dimensions from REX section parameters and assign them to the section of the current line.</summary>
     ''' <param name="rexparameters">An REXSectionParamDescription object containing the section parameters.</param>
     ''' <param name="famName">The family name of a family read in, or that will be written to, a PMX file</param>

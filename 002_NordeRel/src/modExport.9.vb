@@ -4,18 +4,6 @@ Imports Autodesk.Revit.DB.Structure
 
 Partial Module modExport
 
-
-    ''' <summary>
-    ''' Each array is 1-based, with its count as the last used index.
-    ''' </summary>
-    Friend NumberRevitProjectFootings As Integer
-    Friend RevitProjectFootings() As modVer3.rvtFloors
-    ''' <summary>
-    ''' Used only as the denominator and end condition of the footing progress text.
-    ''' </summary>
-    Friend MaxRevitFootings As Integer
-
-
     ''' <summary>
     ''' Maps the start justification parameters to a cardinal point from 1 to 9 and returns the
     ''' start and end geometry offsets through the ByRef arguments.

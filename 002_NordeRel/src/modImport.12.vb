@@ -1,6 +1,6 @@
 Option Explicit On
 
-Module modImport
+Partial Module modImport
 
     Friend Class continueloadingfamilyclass
         Implements Autodesk.Revit.DB.IFamilyLoadOptions

@@ -6,7 +6,6 @@ Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 Imports Autodesk.Revit.DB.Structure
 Imports System.Collections.Generic
-Imports System.String
 Imports Autodesk.Revit.DB.ExtensibleStorage
 
 Partial Module modImport

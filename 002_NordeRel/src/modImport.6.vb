@@ -323,7 +323,7 @@ Partial Module modImport
 
                         Case 1
                             ' Adds Columns
-                            Dim ET_P1 As Integer = AutodeskModel.RevitLines(i).NodePoint1
+                            Dim ET_P1 As XYZ = AutodeskModel.RevitLines(i).NodePoint1
 
                             ' Counts the physical number of columns
                             Dim u As Double = 0
@@ -335,7 +335,7 @@ Partial Module modImport
 
                             If physicalColumn IsNot Nothing Then
 
-                                RevitFrameElementIdsAddedForExistEtabsLines(i) = AddOneCSIFrameObject(AutodeskModel, physicalColumn, u, t)
+                                RevitFrameElementIdsAddedForExistEtabsLines(i) = AddOneZENLELIXFrameObject(AutodeskModel, physicalColumn, u, t)
                                 count += physicalColumn.Count
                                 Dim changeDetails As String = ""
                                 If framesToReplaceIds.ContainsKey(i) Then
@@ -351,7 +351,7 @@ Partial Module modImport
                             Dim listOfLines As New List(Of Integer) From {
                                 i
                             }
-                            RevitFrameElementIdsAddedForExistEtabsLines(i) = AddOneCSIFrameObject(AutodeskModel, listOfLines, 0, 0)
+                            RevitFrameElementIdsAddedForExistEtabsLines(i) = AddOneZENLELIXFrameObject(AutodeskModel, listOfLines, 0, 0)
                             Dim changeDetails As String = ""
                             If framesToReplaceIds.ContainsKey(i) Then
                                 changeDetails = "to replace " & framesToReplaceIds(i).ToString()
@@ -422,7 +422,7 @@ Partial Module modImport
                             ' piece it does not search for the same member again.
                             meshedLineProcessed(meshedColumn(p2)) = True
                             Dim listOfLines As New List(Of Integer) From {meshedColumn(p2)}
-                            Dim revitFrameId As RevitElementId = AddOneCSIFrameObject(AutodeskModel, listOfLines, 0, 0)
+                            Dim revitFrameId As RevitElementId = AddOneZENLELIXFrameObject(AutodeskModel, listOfLines, 0, 0)
                             If revitFrameId <> RevitElementId.InvalidElementId Then
                                 cnt += 1
                                 totalNewMembers += 1
@@ -479,7 +479,7 @@ Partial Module modImport
                 If meshedWall.Count > 2 Then
                     For p2 = 1 To meshedWall.Count - 1
                         meshedWallProcessed(meshedWall(p2)) = True
-                        Dim revitWallId As RevitElementId = AddOneCSIWall(AutoDeskModel, AutoDeskModel.RevitWalls(meshedWall(p2)), Nothing, meshedWall(p2))
+                        Dim revitWallId As RevitElementId = AddOneZENLELIXWall(AutoDeskModel, AutoDeskModel.RevitWalls(meshedWall(p2)), AutoDeskModel.RevitArcs, meshedWall(p2))
                         If revitWallId <> RevitElementId.InvalidElementId Then
                             cnt += 1
                             totalNewMembers += 1
@@ -537,7 +537,7 @@ Partial Module modImport
                 If meshedFloor.Count > 2 Then
                     For p2 = 1 To meshedFloor.Count - 1
                         meshedFloorProcessed(meshedFloor(p2)) = True
-                        Dim revitFloorId As RevitElementId = AddOneCSIFloor(AutodeskModel, AutodeskModel.RevitFloors(meshedFloor(p2)), meshedFloor(p2), Nothing)
+                        Dim revitFloorId As RevitElementId = AddOneZENLELIXFloor(AutodeskModel, AutodeskModel.RevitFloors(meshedFloor(p2)), meshedFloor(p2), AutodeskModel.RevitArcs)
                         If revitFloorId <> RevitElementId.InvalidElementId Then
                             cnt += 1
                             totalNewMembers += 1
@@ -598,7 +598,7 @@ Partial Module modImport
                                 For p2 = 1 To meshedLine.Count - 1
                                     meshedLineProcessed(meshedLine(p2)) = True
                                     Dim listOfLines As New List(Of Integer) From {meshedLine(p2)}
-                                    Dim revitFrameId As RevitElementId = AddOneCSIFrameObject(AutodeskModel, listOfLines, 0, 0)
+                                    Dim revitFrameId As RevitElementId = AddOneZENLELIXFrameObject(AutodeskModel, listOfLines, 0, 0)
                                     If revitFrameId <> RevitElementId.InvalidElementId Then
                                         cnt += 1
                                         totalNewMembers += 1

@@ -7,7 +7,6 @@ Imports Autodesk.Revit.DB.Structure
 Imports ZenleLixAPIv1
 Imports REX.Common
 Imports REX.Common.PRO
-Imports System.String
 Imports System.Windows.Forms.DialogResult
 Imports System.Windows.Forms.ComboBox
 

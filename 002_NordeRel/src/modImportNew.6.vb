@@ -111,7 +111,7 @@ Partial Module modImportNew
         i = 0
         XMLMainElementAdd("Add-New-AreaLoad", "14", 0, Nothing, Nothing)
         For J = 1 To NumberAreaLoads
-            If modImport.AddOneZENLELIXAreaLoad(ZENLELIXAreaLoads(J), csiarcs) <> ElementId.InvalidElementId Then
+            If modImport.AddOneCSIAreaLoad(ZENLELIXAreaLoads(J), csiarcs) <> ElementId.InvalidElementId Then
                 i = i + 1
                 StatusForm.lbl.Text = "Adding Area Load...(" & Trim(Str(i)) & "/" & Trim(Str(NumberAreaLoads)) & ")"
                 StatusForm.Refresh()

@@ -548,9 +548,9 @@ Partial Module modImportNew
         If reverse Then
             ' Swapping start and end while keeping the middle point gives the same arc traversed
             ' the other way.
-            newarc = Arc.Create([end], start, middle)
+            newarc = Autodesk.Revit.DB.Arc.Create([end], start, middle)
         Else
-            newarc = Arc.Create(start, [end], middle)
+            newarc = Autodesk.Revit.DB.Arc.Create(start, [end], middle)
         End If
         If tessellate Then
             ' Consecutive tessellation points are joined by lines; points closer than 0.01 are

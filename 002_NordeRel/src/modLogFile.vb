@@ -154,8 +154,8 @@ Friend Module modLogFile
     Friend Sub AddWarning _
     (
         ByVal ExMsg As String,
-        ByVal elementIDNo As Integer,
-        ByVal OperationName As String
+        Optional ByVal elementIDNo As Integer = 0,
+        Optional ByVal OperationName As String = ""
     )
         Try
 
@@ -263,7 +263,7 @@ Friend Module modLogFile
     End Sub
 
     '--------OK-------- 41
-    Friend Sub LogChange(ByVal description As String, ByVal eId As ElementId, ByVal changeValue As String)
+    Friend Sub LogChange(ByVal description As String, ByVal eId As ElementId, Optional ByVal changeValue As String = "")
         ' Changes are ignored when no log is open.
         If (Not LogFileOpened) Or (mChanges Is Nothing) Then Return
         If Not mChanges.ContainsKey(description) Then

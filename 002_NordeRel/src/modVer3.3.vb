@@ -664,7 +664,7 @@ Partial Module modVer3
                 Return dimension
             End Get
         End Property
-        Friend ReadOnly Property FloorOrWallSectionName(getFromFirstParameter As Boolean) As String
+        Default Friend ReadOnly Property FloorOrWallSectionName(getFromFirstParameter As Boolean) As String
             Get
                 Dim sectionName As String = "Unnamed"
                 ' The first parameter supplies the name only when asked and non-empty. Otherwise

@@ -62,7 +62,7 @@ Partial Module modVer3
                     If SelectedColumnTypes.ContainsKey(Me.Section.Name) Then
                         columnStringPair = SelectedColumnTypes(Me.Section.Name)
                         If ProjectColumnFamilyTypeDimensions.ContainsKey(columnStringPair) Then
-                            Return ProjectColumnFamilyTypeDimensions(columnStringPair).d
+                            Return ProjectColumnFamilyTypeDimensions(columnStringPair).Second
                         End If
                     End If
                     Return 0.0
@@ -71,7 +71,7 @@ Partial Module modVer3
                     If SelectedBeamTypes.ContainsKey(Me.Section.Name) Then
                         beamStringPair = SelectedBeamTypes(Me.Section.Name)
                         If ProjectFramingFamilyTypeDimensions.ContainsKey(beamStringPair) Then
-                            Return ProjectFramingFamilyTypeDimensions(beamStringPair).d
+                            Return ProjectFramingFamilyTypeDimensions(beamStringPair).Second
                         End If
                     End If
                     Return 0.0
@@ -80,7 +80,7 @@ Partial Module modVer3
                     If SelectedBraceTypes.ContainsKey(Me.Section.Name) Then
                         braceStringPair = SelectedBraceTypes(Me.Section.Name)
                         If ProjectFramingFamilyTypeDimensions.ContainsKey(braceStringPair) Then
-                            Return ProjectFramingFamilyTypeDimensions(braceStringPair).d
+                            Return ProjectFramingFamilyTypeDimensions(braceStringPair).Second
                         End If
                     End If
                     Return 0.0
@@ -90,8 +90,8 @@ Partial Module modVer3
         End Function
 
         ''' <summary>
-        ''' This uses the same lookups as the depth function but returns w instead of d. It likewise
-        ''' returns 0 on any miss.
+        ''' This uses the same lookups as the depth function but returns the width (First) instead of
+        ''' the depth (Second). It likewise returns 0 on any miss.
         ''' </summary>
         Private Function GetSelectedRevitSectionWidth() As Double       '07 March 2017
             'get the width of the selected Revit section (depends on the member type)
@@ -102,7 +102,7 @@ Partial Module modVer3
                     If SelectedColumnTypes.ContainsKey(Me.Section.Name) Then
                         columnStringPair = SelectedColumnTypes(Me.Section.Name)
                         If ProjectColumnFamilyTypeDimensions.ContainsKey(columnStringPair) Then
-                            Return ProjectColumnFamilyTypeDimensions(columnStringPair).w
+                            Return ProjectColumnFamilyTypeDimensions(columnStringPair).First
                         End If
                     End If
                     Return 0.0
@@ -111,7 +111,7 @@ Partial Module modVer3
                     If SelectedBeamTypes.ContainsKey(Me.Section.Name) Then
                         beamStringPair = SelectedBeamTypes(Me.Section.Name)
                         If ProjectFramingFamilyTypeDimensions.ContainsKey(beamStringPair) Then
-                            Return ProjectFramingFamilyTypeDimensions(beamStringPair).w
+                            Return ProjectFramingFamilyTypeDimensions(beamStringPair).First
                         End If
                     End If
                     Return 0.0
@@ -120,7 +120,7 @@ Partial Module modVer3
                     If SelectedBraceTypes.ContainsKey(Me.Section.Name) Then
                         braceStringPair = SelectedBraceTypes(Me.Section.Name)
                         If ProjectFramingFamilyTypeDimensions.ContainsKey(braceStringPair) Then
-                            Return ProjectFramingFamilyTypeDimensions(braceStringPair).w
+                            Return ProjectFramingFamilyTypeDimensions(braceStringPair).First
                         End If
                     End If
                     Return 0.0

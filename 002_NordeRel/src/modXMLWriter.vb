@@ -172,7 +172,7 @@ Module modXMLWriter
 
     'Add new Main node to the List of MainNodes.
     'if it already exists, make this the current one.
-    Friend Sub XMLMainElementAdd(ByVal Name As String, ByVal Value As String, ByVal NumberAttributes As Integer, ByVal AttributesNames As List(Of String), ByVal AttributesValues As List(Of String))
+    Friend Sub XMLMainElementAdd(ByVal Name As String, ByVal Value As String, Optional ByVal NumberAttributes As Integer = 0, Optional ByVal AttributesNames As List(Of String) = Nothing, Optional ByVal AttributesValues As List(Of String) = Nothing)
         Dim ctr As Integer = 0
         Dim found As Boolean
         Dim count As Integer = XMLMainElements.Count - 1
