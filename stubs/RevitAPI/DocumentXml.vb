@@ -70,6 +70,9 @@ Namespace Autodesk.Revit.DB
             ElseIf TypeOf e.mLocation Is LocationCurve Then
                 x.Add(New XAttribute("Location", ToText(DirectCast(e.mLocation, LocationCurve).mCurve)))
             End If
+            Dim uid = x.Attribute("UniqueId")
+            uid?.Remove()
+            x.Add(uid)
             ' Parameters that still hold the value a new element of the class starts with are left out.
             Dim defaults = DefaultParameters(e)
             For Each p In e.Params
@@ -233,22 +236,26 @@ Namespace Autodesk.Revit.DB
 
         ' ---- fields and values ----
 
-        ''' <summary>The fields persisted for a class, by their attribute name: "mName" and VB's "_Name" give "Name".</summary>
+        ''' <summary>The fields persisted for a class, base class first, by their attribute name: "mName" and VB's "_Name" give "Name".</summary>
         Private Function FieldMap(t As Type) As Dictionary(Of String, FieldInfo)
             Dim map As New Dictionary(Of String, FieldInfo)
+            Dim chain As New Stack(Of Type)
             While t IsNot Nothing AndAlso t IsNot GetType(Object)
-                For Each f In t.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
-                    If (t Is GetType(Element) AndAlso Special.Contains(f.Name)) OrElse Not Persisted(f.FieldType) Then Continue For
+                chain.Push(t)
+                t = t.BaseType
+            End While
+            For Each c In chain
+                For Each f In c.GetFields(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
+                    If (c Is GetType(Element) AndAlso Special.Contains(f.Name)) OrElse Not Persisted(f.FieldType) Then Continue For
                     Dim n = f.Name
                     If n.StartsWith("_") Then
                         n = n.Substring(1)
                     ElseIf n.Length > 1 AndAlso n(0) = "m"c AndAlso Char.IsUpper(n(1)) Then
                         n = n.Substring(1)
                     End If
-                    If Not map.ContainsKey(n) Then map(n) = f
+                    map(n) = f
                 Next
-                t = t.BaseType
-            End While
+            Next
             Return map
         End Function
 
