@@ -25,8 +25,8 @@ Friend Class CommandRun
 
     ''' <summary>Copies the host stand-in's sample project into a new folder and returns its path.</summary>
     Friend Shared Function CopySample() As String
-        Dim target As String = Path.Combine(NewFolder(), "Sample.xml")
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Samples", "Sample.xml"), target)
+        Dim target As String = Path.Combine(NewFolder(), "Sample.rvt")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Samples", "Sample.rvt"), target)
         Return target
     End Function
 

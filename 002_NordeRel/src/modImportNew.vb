@@ -280,21 +280,21 @@ Partial Friend Module modImportNew
             End If
         Next
 
-        tx.Commit()
         Dim DefaultParametricFamilyName As String
         If which = BuiltInCategory.OST_StructuralColumns Then
             DefaultParametricFamilyName = DefaultParametricColumnFamilyName
         Else
             DefaultParametricFamilyName = DefaultParametricFramingFamilyName
         End If
-        ' This fallback runs only when neither the project nor any catalog yielded a family, and
-        ' the library holds the default parametric family. It runs after the commit above.
-        If RevitFamilyNamesInUse.Count = 0 And FamilyFilenames.ContainsKey(DefaultParametricFamilyName) Then
+        ' This fallback runs only when the project has no type of the category, and the library
+        ' holds the default parametric family. It loads inside the transaction above.
+        If ProjectSectionTypes.Count = 0 And FamilyFilenames.ContainsKey(DefaultParametricFamilyName) Then
             Dim SomeTypeNames As SortedSet(Of String) = LoadEntireFamilyAndGetTypes(FamilyFilenames(DefaultParametricFamilyName))
             If SomeTypeNames IsNot Nothing Then
                 RevitFamilyNamesInUse(DefaultParametricFamilyName) = SomeTypeNames
             End If
         End If
+        tx.Commit()
         ' The default is the first project type in PairStringsCompare order. If the project had no
         ' types before loading, the query is repeated so a freshly loaded family can supply it.
         ' The default stays Nothing if both queries are empty.

@@ -34,11 +34,18 @@ Namespace Autodesk.Revit.DB
         Friend Function ById(id As Integer) As Category
             Dim c As Category = Nothing
             If mById.TryGetValue(id, c) Then Return c
+            If [Enum].IsDefined(GetType([Structure].LoadCaseCategory), id) Then Return ById(BuiltInCategory.OST_LoadCases).Children.Values.First(Function(x) x.Id.IntegerValue = id)
             If Not [Enum].IsDefined(GetType(BuiltInCategory), id) Then Return Nothing
             ' OST_StructuralColumns -> "Structural Columns"
             Dim name = Text.RegularExpressions.Regex.Replace(CType(id, BuiltInCategory).ToString().Substring(4), "(?<=[a-z])(?=[A-Z])", " ")
             c = New Category(mDoc, New ElementId(id), name, Nothing)
             mById(id) = c
+            ' The built-in load case categories (Dead Loads, ...) are subcategories of Structural Load Cases.
+            If id = BuiltInCategory.OST_LoadCases Then
+                For Each lcc As [Structure].LoadCaseCategory In [Enum].GetValues(GetType([Structure].LoadCaseCategory))
+                    AddSubcategory(c, If(lcc = [Structure].LoadCaseCategory.RoofLive, "Roof Live", lcc.ToString()) & " Loads", lcc)
+                Next
+            End If
             Return c
         End Function
 

@@ -172,7 +172,18 @@ Namespace Autodesk.Revit.DB
 
         Friend Sub New()
             CategoryId = BuiltInCategory.OST_Grids
+            SetLocation(New GridLocation())
         End Sub
+
+        ''' <summary>A grid's location: moving or rotating it moves its curve.</summary>
+        Private Class GridLocation
+            Inherits Location
+
+            Friend Overrides Sub Transform(f As Func(Of XYZ, XYZ), planAngle As Double)
+                Dim g = DirectCast(Owner, Grid)
+                g.mCurve = MapCurve(g.mCurve, f)
+            End Sub
+        End Class
 
         Public ReadOnly Property Curve As Curve
             Get

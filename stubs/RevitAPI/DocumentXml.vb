@@ -50,7 +50,7 @@ Namespace Autodesk.Revit.DB
             For Each e In doc.Elements
                 root.Add(ElementXml(e))
             Next
-            For Each c In doc.Settings.Categories(BuiltInCategory.OST_LoadCases).Children.Values
+            For Each c In doc.Settings.Categories(BuiltInCategory.OST_LoadCases).Children.Values.Where(Function(x) x.Id.IntegerValue > 0)
                 root.Add(New XElement("Subcategory", New XAttribute("Id", c.Id.IntegerValue), New XAttribute("Parent", "OST_LoadCases"), New XAttribute("Name", c.Name)))
             Next
             Return New XDocument(root)

@@ -1,11 +1,12 @@
 ' Stand-in for Revit 2019 itself, the host program that starts add-ins. It reads the *.addin manifests in
 ' <CommonApplicationData>\Autodesk\Revit\Addins\2019 (under Mono /usr/share/Autodesk/Revit/Addins/2019), opens a
 ' project file (the stand-in document's XML form, stubs/RevitAPI/DocumentXml.vb) and runs one external command on
-' it, on an STA thread, as Revit's External Tools menu does.
+' it, on an STA thread, as Revit's External Tools menu does. Name project files *.rvt, as Revit does: the export
+' writes its report beside the project as <project>.xml.
 '
-' Usage: mono RevitHost.exe [project.xml] ["command Text or FullClassName"] [--select id,id,...]
+' Usage: mono RevitHost.exe [project.rvt] ["command Text or FullClassName"] [--select id,id,...]
 '   without a command   lists the commands of every manifest (menu Text and FullClassName)
-'   project.xml         the project the command runs on; a missing or empty file opens as a new empty project;
+'   project.rvt         the project the command runs on; a missing or empty file opens as a new empty project;
 '                       it is saved back only when the command returns Succeeded
 '   --select ids        the element ids selected when the command starts
 ' Exit code: 0 when the command succeeded (or the list was printed), 1 when it was cancelled or failed,
@@ -39,7 +40,7 @@ Module Program
                     selected.Add(New ElementId(n))
                 Next
             ElseIf args(i).StartsWith("--") OrElse positional.Count = 2 Then
-                Return Fail("Usage: mono RevitHost.exe [project.xml] [""command Text or FullClassName""] [--select id,id,...]")
+                Return Fail("Usage: mono RevitHost.exe [project.rvt] [""command Text or FullClassName""] [--select id,id,...]")
             Else
                 positional.Add(args(i))
             End If

@@ -1,0 +1,85 @@
+Imports Autodesk.Revit.DB
+Imports Autodesk.Revit.DB.Structure
+Imports Autodesk.Revit.UI
+Imports NordeRel
+
+''' <summary>Import job: clsZENLELIXNewModel reads an .EXR, here one exported from the sample project, into an empty project.</summary>
+Public Class ImportNewTests
+
+    Private Shared Function Export() As String
+        Dim project As String = CommandRun.CopySample()
+        Dim exr As String = Path.Combine(Path.GetDirectoryName(project), "Model.EXR")
+        Dim run = New CommandRun().
+            Answer("Export to Update Existing ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
+            Answer("Exporting to Create New ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
+            Answer("Save EXR File", CommandRun.ChooseFile(exr)).
+            Run(New ExportEtabsCommand(), Document.Open(project))
+        Assert.Equal(Result.Succeeded, run.Result)
+        Return exr
+    End Function
+
+    Private Shared Function Import(doc As Document, exr As String) As CommandRun
+        Return New CommandRun().
+            Answer("Open EXR File", If(exr Is Nothing, CommandRun.Click("Cancel"), CommandRun.ChooseFile(exr))).
+            Answer("Import to Create New Revit Project from ETABS/SAFE/SAP2000", CommandRun.Click("cmdOK")).
+            Run(New clsZENLELIXNewModel(), doc)
+    End Function
+
+    Private Shared Function All(Of T As Element)(doc As Document) As List(Of T)
+        Return New FilteredElementCollector(doc).OfClass(GetType(T)).ToElementIds().Select(Function(id) DirectCast(doc.GetElement(id), T)).ToList()
+    End Function
+
+    Private Shared Function Ends(e As Element) As String
+        Dim c = DirectCast(e.Location, LocationCurve).Curve
+        Return c.GetEndPoint(0).ToString() & c.GetEndPoint(1).ToString()
+    End Function
+
+    <Fact>
+    Public Sub ImportsTheExportedProjectIntoAnEmptyOne()
+        Dim exr As String = Export()
+        Dim doc As Document = Document.Open(Path.Combine(Path.GetDirectoryName(exr), "New.rvt"))
+        Dim run = Import(doc, exr)
+        Assert.Equal(Result.Succeeded, run.Result)
+        Assert.Contains("Data transfer complete.", run.Messages)
+
+        Assert.Equal({"A", "B", "1", "2"}, All(Of Grid)(doc).Select(Function(g) g.Name))
+        Assert.Equal(New XYZ(24, -5, 0).ToString() & New XYZ(24, 25, 0).ToString(), All(Of Grid)(doc)(1).Curve.GetEndPoint(0).ToString() & All(Of Grid)(doc)(1).Curve.GetEndPoint(1).ToString())
+        Assert.Contains(All(Of Level)(doc), Function(l) l.Name = "Level 2" AndAlso l.Elevation = 12)
+        Dim frames = All(Of FamilyInstance)(doc)
+        Assert.Equal({"W10X49", "W10X49", "W10X49", "W10X49", "W12X26", "W12X26", "W12X26", "W12X26", "HSS6X6X3/8"}, frames.Select(Function(f) f.Symbol.Name))
+        Assert.Equal(New XYZ(24, 20, 0).ToString(), DirectCast(frames(2).Location, LocationPoint).Point.ToString())
+        Assert.Equal(StructuralType.Beam, frames(5).StructuralType)
+        Assert.Equal(New XYZ(24, 0, 12).ToString() & New XYZ(24, 20, 12).ToString(), Ends(frames(5)))
+        Assert.Equal(StructuralType.Brace, frames(8).StructuralType)
+        Assert.Equal(New XYZ(0, 0, 0).ToString() & New XYZ(24, 0, 12).ToString(), Ends(frames(8)))
+
+        Assert.Equal({"DL1", "LL1"}, All(Of LoadCase)(doc).Select(Function(c) c.Name))
+        Dim combo = All(Of LoadCombination)(doc).Single()
+        Assert.Equal("1.2DL+1.6LL", combo.Name)
+        Assert.Equal({1.2, 1.6}, combo.GetComponents().Select(Function(c) c.Factor))
+        Assert.Equal(New XYZ(12, 10, 12).ToString(), All(Of PointLoad)(doc).Single().Point.ToString())
+        Assert.Equal(New XYZ(0, 0, -14594).ToString(), All(Of LineLoad)(doc).Single().ForceVector1.ToString())
+
+        For Each written In {"ModelSharedParametersFile.txt", "Model.EXRlog", "Model.xml"}
+            Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(exr), written)), written)
+        Next
+    End Sub
+
+    ''' <summary>Cancel in the open dialog, or a file that isn't an .EXR, leaves the project as it was.</summary>
+    <Fact>
+    Public Sub NoExrLeavesTheProjectUnchanged()
+        Dim folder As String = CommandRun.NewFolder()
+        Dim notExr As String = Path.Combine(folder, "Notes.EXR")
+        File.WriteAllText(notExr, "These are notes, not a model." & vbNewLine)
+        For Each exr In {Nothing, notExr}
+            Dim doc As Document = Document.Open(CommandRun.CopySample())
+            doc.Save(Path.Combine(folder, "Before.rvt"))
+            Dim run = Import(doc, exr)
+            Assert.Equal(Result.Cancelled, run.Result)
+            If exr IsNot Nothing Then Assert.Contains("not compatible with the present version", run.Messages.Single())
+            doc.Save(Path.Combine(folder, "After.rvt"))
+            Assert.Equal(File.ReadAllText(Path.Combine(folder, "Before.rvt")), File.ReadAllText(Path.Combine(folder, "After.rvt")))
+        Next
+    End Sub
+
+End Class

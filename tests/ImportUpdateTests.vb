@@ -1,0 +1,112 @@
+Imports Autodesk.Revit.DB
+Imports NordeRel
+
+''' <summary>Import job "Import to Update Existing Revit Project": UpdateRevitFromEtabsCommand reading an .EXR
+''' that ExportEtabsCommand wrote from the same project.</summary>
+Public Class ImportUpdateTests
+
+    ''' <summary>Exports the sample project to an .EXR and returns the (unchanged) document it was exported from.</summary>
+    Private Shared Function ExportSample(ByRef exr As String, Optional edit As Action = Nothing) As Document
+        Dim project As String = Path.Combine(CommandRun.NewFolder(), "Sample.rvt")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Samples", "Sample.rvt"), project)
+        Dim target As String = Path.ChangeExtension(project, "exr")
+        exr = target
+        Dim doc As Document = Document.Open(project)
+        Dim run = New CommandRun().
+            Answer("Export to Update Existing ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
+            Answer("Exporting to Create New ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
+            Answer("Save EXR File", Function(f)
+                                        If edit IsNot Nothing Then edit()
+                                        Return CommandRun.ChooseFile(target)(f)
+                                    End Function).
+            Run(New ExportEtabsCommand(), doc)
+        Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, run.Result)
+        Return doc
+    End Function
+
+    ''' <summary>Imports the .EXR into the document, answering the open dialog, frmUpdate and the status window.</summary>
+    Private Shared Function Update(doc As Document, exr As String, selectedOnly As Boolean, ParamArray selection() As Integer) As CommandRun
+        Return New CommandRun().
+            Answer("Open EXR File", CommandRun.ChooseFile(exr)).
+            Answer("Import to Update Existing Revit Project from ETABS or SAFE", Function(f)
+                                                                                    CommandRun.FindControl(Of Windows.Forms.CheckBox)(f, "chkSelection").Checked = selectedOnly
+                                                                                    Return CommandRun.Click("cmdOK")(f)
+                                                                                End Function).
+            Answer("Updating Existing Revit Project From ETABS SAFE or SAP2000", CommandRun.Click("cmdOK")).
+            Run(New UpdateRevitFromEtabsCommand(), doc, selection)
+    End Function
+
+    Private Shared Sub Change(doc As Document, act As Action)
+        Using t As New Transaction(doc, "change")
+            t.Start()
+            act()
+            t.Commit()
+        End Using
+    End Sub
+
+    Private Shared Function Element(Of T As Element)(doc As Document, id As Integer) As T
+        Return DirectCast(doc.GetElement(New ElementId(id)), T)
+    End Function
+
+    Private Shared Function Point(doc As Document, id As Integer) As XYZ
+        Return DirectCast(doc.GetElement(New ElementId(id)).Location, LocationPoint).Point
+    End Function
+
+    <Fact>
+    Public Sub UpdateMovesAColumnBack()
+        Dim exr As String = Nothing
+        Dim doc = ExportSample(exr)
+        Change(doc, Sub() doc.GetElement(New ElementId(40)).Location.Move(New XYZ(2, 0, 0)))
+        Dim run = Update(doc, exr, False)
+        Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, run.Result)
+        Assert.Empty(run.Messages)
+        Assert.True(Point(doc, 40).IsAlmostEqualTo(New XYZ(0, 0, 0)), CStr(Point(doc, 40).X))
+        Assert.Contains("40", File.ReadAllText(Path.ChangeExtension(doc.PathName, "EXRlog")))
+    End Sub
+    ''' <summary>What the project changed after the export is set back from the .EXR: a section, a load value;
+    ''' an element missing from the project is added again, one missing from the .EXR is deleted.</summary>
+    <Fact>
+    Public Sub UpdateRestoresSectionsLoadsAndElements()
+        Dim exr As String = Nothing
+        ' The analysis program's changes: beam 47 is marked as one of its new lines (id -1), and deleted in the project.
+        Dim doc = ExportSample(exr, Sub() modExport.RevitProjectLines(Array.FindIndex(modExport.RevitProjectLines, Function(l) l.ID = 47)).ID = -1)
+        Change(doc, Sub()
+                        Dim column = Element(Of FamilyInstance)(doc, 41)
+                        column.Symbol = DirectCast(column.Symbol.Duplicate("W10X60"), FamilySymbol)
+                        Element(Of Autodesk.Revit.DB.Structure.PointLoad)(doc, 70).Parameter(BuiltInParameter.LOAD_FORCE_FZ).Set(-1000.0)
+                        doc.Delete(New List(Of ElementId) From {New ElementId(47)})
+                    End Sub)
+        Dim run = Update(doc, exr, False)
+        Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, run.Result)
+        Assert.Equal("W10X49", Element(Of FamilyInstance)(doc, 41).Symbol.Name)
+        Assert.Equal(-145939.0, Element(Of Autodesk.Revit.DB.Structure.PointLoad)(doc, 70).Parameter(BuiltInParameter.LOAD_FORCE_FZ).AsDouble(), 0)
+        Dim beams = New FilteredElementCollector(doc).OfClass(GetType(FamilyInstance)).ToElementIds().Select(Function(i) Element(Of FamilyInstance)(doc, i.IntegerValue)).
+            Where(Function(f) f.StructuralType = Autodesk.Revit.DB.Structure.StructuralType.Beam).ToList()
+        Assert.Equal(4, beams.Count)
+        Assert.Contains("Added Beam", File.ReadAllText(Path.ChangeExtension(doc.PathName, "EXRlog")))
+    End Sub
+
+    ''' <summary>Cancel in the open dialog or in frmUpdate changes nothing; a selected-only update moves only the selected elements back.</summary>
+    <Fact>
+    Public Sub UpdateOfSelectionAndCancel()
+        Dim exr As String = Nothing
+        Dim doc = ExportSample(exr)
+        Change(doc, Sub()
+                        doc.GetElement(New ElementId(40)).Location.Move(New XYZ(2, 0, 0))
+                        doc.GetElement(New ElementId(41)).Location.Move(New XYZ(2, 0, 0))
+                    End Sub)
+        Dim cancelled = New CommandRun().
+            Answer("Open EXR File", CommandRun.ChooseFile(exr)).
+            Answer("Import to Update Existing Revit Project from ETABS or SAFE", CommandRun.Click("cmdCancel")).
+            Run(New UpdateRevitFromEtabsCommand(), doc)
+        Assert.Equal(Autodesk.Revit.UI.Result.Cancelled, cancelled.Result)
+        cancelled = New CommandRun().Answer("Open EXR File", CommandRun.Click("Cancel")).Run(New UpdateRevitFromEtabsCommand(), doc)
+        Assert.Equal(Autodesk.Revit.UI.Result.Cancelled, cancelled.Result)
+        Assert.Equal(2.0, Point(doc, 40).X, 6)
+        Dim run = Update(doc, exr, True, 40)
+        Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, run.Result)
+        Assert.Equal(0.0, Point(doc, 40).X, 6)
+        Assert.Equal(26.0, Point(doc, 41).X, 6)
+    End Sub
+
+End Class
