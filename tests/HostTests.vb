@@ -35,21 +35,18 @@ Public Class HostTests
     End Sub
 
     <Fact>
-    Public Sub EveryFormOfTheAddInShowsWithItsResources()
+    Public Sub EveryFormOfTheAddInLoadsItsResources()
         Dim formTypes = GetType(NordeRel.FrmStatus).Assembly.GetTypes().Where(Function(t) GetType(Form).IsAssignableFrom(t) AndAlso Not t.IsAbstract).ToList()
         Assert.True(formTypes.Count >= 11)
         Dim failures As New List(Of String)
         Dim ui As New Threading.Thread(Sub()
                                            For Each t In formTypes
                                                Try
-                                                   Using f As Form = DirectCast(Activator.CreateInstance(t, True), Form)
-                                                       f.Show()
-                                                       f.Close()
-                                                   End Using
+                                                   ' The designer's InitializeComponent loads the form's resources (its icon).
+                                                   DirectCast(Activator.CreateInstance(t, True), Form).Dispose()
                                                Catch ex As Exception When TypeOf ex.GetBaseException() Is Resources.MissingManifestResourceException
                                                    failures.Add(t.Name & ": " & ex.Message)
                                                Catch ex As Exception
-                                                   ' Some windows need the command that opens them (FrmStatus runs the transfer when shown).
                                                End Try
                                            Next
                                        End Sub)
