@@ -25,9 +25,10 @@ Friend Class frmOptions
         ExportAreaLoads = chkAreaLoads.Checked
         DoRevitSelectedItemsOnly = chkSelection.Checked
 
-        ' The storage arrays are sized from these counts, taken over the elements being exported.
+        ' The storage arrays are sized from these counts, taken over the whole project: a selection-only
+        ' export to a new model also takes every level and load case.
         Dim noOpenings, noColumns, noBeams, noBraces As Integer
-        FindNumberOfEntities(If(DoRevitSelectedItemsOnly, mSelectedElements, mAllElements),
+        FindNumberOfEntities(mAllElements,
                              MaxRevitLevels, MaxRevitGrids, MaxRevitWalls, MaxRevitFloors, noOpenings,
                              MaxRevitLines, noColumns, noBeams, noBraces, MaxRevitFootings,
                              MaxRevitLoadCases, MaxRevitLoadCombos, MaxRevitPointLoads,
