@@ -73,8 +73,8 @@ Public Class ExportTests
                      m.RevitLines.Skip(1).Select(Function(l) l.ID & " " & P(l.x1, l.y1, l.z1) & " " & P(l.x2, l.NodeY2, l.z2) & " " & l.Section.Name & " " & l.Section.MatNo))
         Dim w = m.RevitWalls(1)
         Assert.Equal("50 0,20,0 24,20,0 24,20,12 0,20,12 0.6667 13", w.ID & " " & Outline(w.Areas(1).Ptx, w.Areas(1).Pty, w.Areas(1).Ptz, w.Areas(1).NumberPoints) & " " & w.Thickness & " " & w.Section.LayerMaterialID(1))
-        Assert.Equal({"51 0,0,12 24,0,12 24,20,12 0,20,12 Generic - 6"" 0.5 13", "52 8,6,12 12,6,12 12,10,12 8,10,12  0 0"},
-                     m.RevitFloors.Skip(1).Select(Function(f) f.ID & " " & Outline(f.X, f.y, f.z, f.NumberPoints) & " " & f.Section.Name & " " & f.Length & " " & f.Section.LayerMaterialID(1)))
+        Assert.Equal({"51 0,0,12 24,0,12 24,20,12 0,20,12 Generic - 6"" 0.5 13 False", "52 8,6,12 12,6,12 12,10,12 8,10,12  0 0 True"},
+                     m.RevitFloors.Skip(1).Select(Function(f) f.ID & " " & Outline(f.X, f.y, f.z, f.NumberPoints) & " " & f.Section.Name & " " & f.Thickness & " " & f.Section.LayerMaterialID(1) & " " & f.IsOpening))
         Assert.Equal({"11 Steel ASTM A992 2", "13 Concrete 4000 psi 1"}, m.RevitMaterials.Skip(1).Select(Function(x) x.ID & " " & x.MaterialName & " " & x.MaterialType))
         Assert.Equal(2038907737.6, m.RevitMaterials(1).YoungsModulus(1) / 10, 0) ' kgf/m²: 200 GPa
         Assert.Equal({"DL1", "LL1"}, m.RevitLoadCases.Skip(1).Select(Function(c) c.Name))

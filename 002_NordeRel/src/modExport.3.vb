@@ -139,7 +139,8 @@ Partial Module modExport
                 For i1 As Integer = 0 To largestLoop.Count - 1
                     Dim loopCurve As Curve = largestLoop.ElementAtOrDefault(i1)
                     Dim points As List(Of XYZ) = New List(Of XYZ)(loopCurve.Tessellate())
-                    RevNumberCurvePoints = points.Count
+                    ' A curve's last point is the next curve's first (the loop is closed), so it is left out.
+                    RevNumberCurvePoints = points.Count - 1
                     Dim arcValue As Integer = 0
                     If TypeOf loopCurve Is Arc Then
                         arcValue = ExportOneArc(TryCast(loopCurve, Arc))

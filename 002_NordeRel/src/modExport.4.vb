@@ -539,10 +539,10 @@ Partial Module modExport
                         End If
                     End If
                 Next i
-                ' .Length takes the floor thickness parameter in Revit internal feet. It is left
+                ' .Thickness takes the floor thickness parameter in Revit internal feet. It is left
                 ' unchanged when the floor has no such parameter.
                 Dim parameterLength As Parameter = Floor.Parameter(BuiltInParameter.FLOOR_ATTR_THICKNESS_PARAM)
-                If Not parameterLength Is Nothing Then .Length = parameterLength.AsDouble
+                If Not parameterLength Is Nothing Then .Thickness = parameterLength.AsDouble
             End With
         Catch ex As Exception
             Call AddWarning(ex.Message, Floor.Id.IntegerValue, "export floor")

@@ -377,6 +377,8 @@ Partial Module modExport
 				Else
 					SetFloorOpenArea(RevitProjectFloors(NumberRevitProjectFloors), shafts)
 				End If
+				' X(0) = 9998 marks the record as an opening (rvtFloors.IsOpening).
+				.X(0) = 9998
 			End With
 		Catch ex As Exception
 			AddWarning(ex.Message, [Open].Id.IntegerValue, "export floor opening")

@@ -131,10 +131,10 @@ Partial Module modImportNew
         Dim elevMap As New SortedSet(Of Double)(New CydeRenGeom.cLevelElevCompare())
         ' Both passes run from the highest index down to 1, so among duplicates the highest index
         ' wins. Index 0 of the arrays is not used. Entries with ID 9999 are left out here and read
-        ' by SetSAPLevelCutoffs.
+        ' by SetSAPLevelCutoffs; so is the entry SetRevitLevels adds for the document title.
         Dim nm As Integer = NumberLevels
         For i As Integer = nm To 1 Step -1
-            If (ZENLELIXLevels(i).ID = 9999) Or String.IsNullOrEmpty(ZENLELIXLevels(i).Name) Then
+            If (ZENLELIXLevels(i).ID = 9999) Or String.IsNullOrEmpty(ZENLELIXLevels(i).Name) Or ZENLELIXLevels(i).GUIDS.RevitGUID = "2019.0" Then
                 '' omit
             ElseIf elevMap.Contains(ZENLELIXLevels(i).Elevation) Then
                 '' omit
@@ -152,7 +152,7 @@ Partial Module modImportNew
         elevMap.Clear()
         Dim nameSet As New SortedSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For i As Integer = nm To 1 Step -1
-            If ZENLELIXLevels(i).ID = 9999 Then
+            If ZENLELIXLevels(i).ID = 9999 Or ZENLELIXLevels(i).GUIDS.RevitGUID = "2019.0" Then
                 '' omit
             ElseIf String.IsNullOrEmpty(ZENLELIXLevels(i).Name) Then
                 '' omit

@@ -6,7 +6,8 @@
 '
 ' Usage: mono RevitHost.exe [project.rvt] ["command Text or FullClassName"] [--select id,id,...]
 '   without a command   lists the commands of every manifest (menu Text and FullClassName)
-'   project.rvt         the project the command runs on; a missing or empty file opens as a new empty project;
+'   project.rvt         the project the command runs on; a missing or empty file opens as a new project made
+'                       from the default template (Templates/Default.rte: a level, materials, a wall and a floor type);
 '                       it is saved back only when the command returns Succeeded
 '   --select ids        the element ids selected when the command starts
 ' Exit code: 0 when the command succeeded (or the list was printed), 1 when it was cancelled or failed,
@@ -18,7 +19,7 @@ Imports System.Xml.Linq
 Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 
-Module Program
+Public Module Program
 
     ''' <summary>One command entry of a manifest.</summary>
     Private Class AddInCommand
@@ -64,7 +65,7 @@ Module Program
         Dim projectPath As String = Path.GetFullPath(positional(0))
         Dim doc As Document
         Try
-            doc = Document.Open(projectPath)
+            doc = OpenProject(projectPath)
         Catch ex As Exception
             Return Fail("Cannot read the project file '" & projectPath & "': " & ex.Message)
         End Try
@@ -96,6 +97,14 @@ Module Program
         End Try
         Console.WriteLine("Saved " & projectPath)
         Return 0
+    End Function
+
+    ''' <summary>Opens a project file; a missing or empty one is a new project from the default template.</summary>
+    Public Function OpenProject(projectPath As String) As Document
+        If Directory.Exists(projectPath) OrElse File.Exists(projectPath) AndAlso File.ReadAllText(projectPath).Trim() <> "" Then Return Document.Open(projectPath)
+        Dim doc As Document = Document.Open(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Templates", "Default.rte"))
+        doc.PathName = projectPath
+        Return doc
     End Function
 
     ''' <summary>Loads the add-in assembly, creates the command's class and calls Execute, as Revit does.</summary>
