@@ -18,10 +18,10 @@ Public Class ImportNewTests
         Return exr
     End Function
 
-    Private Shared Function Import(doc As Document, exr As String) As CommandRun
+    Private Shared Function Import(doc As Document, exr As String, Optional button As String = "cmdOK") As CommandRun
         Return New CommandRun().
             Answer("Open EXR File", If(exr Is Nothing, CommandRun.Click("Cancel"), CommandRun.ChooseFile(exr))).
-            Answer("Import to Create New Revit Project from ETABS/SAFE/SAP2000", CommandRun.Click("cmdOK")).
+            Answer("Import to Create New Revit Project from ETABS/SAFE/SAP2000", CommandRun.Click(button)).
             Run(New clsZENLELIXNewModel(), doc)
     End Function
 
@@ -73,18 +73,18 @@ Public Class ImportNewTests
         Next
     End Sub
 
-    ''' <summary>Cancel in the open dialog, or a file that isn't an .EXR, leaves the project as it was.</summary>
+    ''' <summary>Cancel in the open dialog or in the options form, or a file that isn't an .EXR, leaves the project as it was.</summary>
     <Fact>
     Public Sub NoExrLeavesTheProjectUnchanged()
         Dim folder As String = CommandRun.NewFolder()
         Dim notExr As String = Path.Combine(folder, "Notes.EXR")
         File.WriteAllText(notExr, "These are notes, not a model." & vbNewLine)
-        For Each exr In {Nothing, notExr}
+        For Each exr In {Nothing, notExr, Export()}
             Dim doc As Document = Document.Open(CommandRun.CopySample())
             doc.Save(Path.Combine(folder, "Before.rvt"))
-            Dim run = Import(doc, exr)
+            Dim run = Import(doc, exr, "cmdCancel")
             Assert.Equal(Result.Cancelled, run.Result)
-            If exr IsNot Nothing Then Assert.Contains("not compatible with the present version", run.Messages.Single())
+            If exr Is notExr Then Assert.Contains("not compatible with the present version", run.Messages.Single())
             doc.Save(Path.Combine(folder, "After.rvt"))
             Assert.Equal(File.ReadAllText(Path.Combine(folder, "Before.rvt")), File.ReadAllText(Path.Combine(folder, "After.rvt")))
         Next
