@@ -86,7 +86,8 @@ Friend Class CommandRun
                     String.Join(", ", Application.OpenForms.Cast(Of Form).Select(Function(f) f.Text)) & "; messages: " & String.Join(" | ", Messages))
             End If
             For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                If Not f.Visible OrElse f.IsDisposed Then Continue For
+                ' A window is answered once it has shown (loaded, with its Shown handler started), as a user sees it.
+                If Not f.Visible OrElse f.IsDisposed OrElse Not CBool(GetType(Form).GetField("shown_raised", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f)) Then Continue For
                 If mAnswers.Count > 0 AndAlso f.Text = mAnswers.Peek().Key Then
                     Dim act = mAnswers.Peek().Value
                     If CBool(f.Invoke(Function() act(f))) Then mAnswers.Dequeue()

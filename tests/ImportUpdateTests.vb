@@ -5,13 +5,19 @@ Imports NordeRel
 ''' that ExportEtabsCommand wrote from the same project.</summary>
 Public Class ImportUpdateTests
 
-    ''' <summary>Exports the sample project to an .EXR and returns the (unchanged) document it was exported from.</summary>
-    Private Shared Function ExportSample(ByRef exr As String, Optional edit As Action = Nothing) As Document
+    ''' <summary>Exports the sample project (or a changed copy of it) to an .EXR and returns the sample's (unchanged) document.</summary>
+    Private Shared Function ExportSample(ByRef exr As String, Optional edit As Action = Nothing, Optional changeCopy As Action(Of Document) = Nothing) As Document
         Dim project As String = Path.Combine(CommandRun.NewFolder(), "Sample.rvt")
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Samples", "Sample.rvt"), project)
         Dim target As String = Path.ChangeExtension(project, "exr")
         exr = target
         Dim doc As Document = Document.Open(project)
+        Dim exported As Document = doc
+        If changeCopy IsNot Nothing Then
+            exported = Document.Open(project)
+            changeCopy(exported)
+            exported.Save(Path.Combine(Path.GetDirectoryName(project), "Copy.rvt"))
+        End If
         Dim run = New CommandRun().
             Answer("Export to Update Existing ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
             Answer("Exporting to Create New ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
@@ -19,7 +25,7 @@ Public Class ImportUpdateTests
                                         If edit IsNot Nothing Then edit()
                                         Return CommandRun.ChooseFile(target)(f)
                                     End Function).
-            Run(New ExportEtabsCommand(), doc)
+            Run(New ExportEtabsCommand(), exported)
         Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, run.Result)
         Return doc
     End Function
@@ -52,29 +58,48 @@ Public Class ImportUpdateTests
         Return DirectCast(doc.GetElement(New ElementId(id)).Location, LocationPoint).Point
     End Function
 
+    ''' <summary>The job: a copy of the project, changed as the analysis program would, is exported and read into the project.
+    ''' Elements are matched by id; a removed or added element is only deleted or added when the analysis program marks it
+    ''' (see UpdateRestoresSectionsLoadsAndElements), and a version-3 file adds stories rather than moving levels.</summary>
     <Fact>
-    Public Sub UpdateMovesAColumnBack()
+    Public Sub UpdateTakesTheChangedCopy()
         Dim exr As String = Nothing
-        Dim doc = ExportSample(exr)
-        Change(doc, Sub() doc.GetElement(New ElementId(40)).Location.Move(New XYZ(2, 0, 0)))
+        Dim doc = ExportSample(exr, Nothing, Sub(copy) Change(copy, Sub()
+                                                                   Element(Of Level)(copy, 2).Elevation = 13
+                                                                   copy.GetElement(New ElementId(41)).Location.Move(New XYZ(1, 0, 0))
+                                                                   Element(Of FamilyInstance)(copy, 45).Symbol = Element(Of FamilySymbol)(copy, 25)
+                                                                   copy.Delete(New List(Of ElementId) From {New ElementId(48)})
+                                                                   Wall.Create(copy, Line.CreateBound(New XYZ(0, 0, 0), New XYZ(24, 0, 0)), New ElementId(1), True)
+                                                                   Element(Of Autodesk.Revit.DB.Structure.PointLoad)(copy, 70).Parameter(BuiltInParameter.LOAD_FORCE_FZ).Set(-1000.0)
+                                                               End Sub))
         Dim run = Update(doc, exr, False)
         Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, run.Result)
         Assert.Empty(run.Messages)
-        Assert.True(Point(doc, 40).IsAlmostEqualTo(New XYZ(0, 0, 0)), CStr(Point(doc, 40).X))
-        Assert.Contains("40", File.ReadAllText(Path.ChangeExtension(doc.PathName, "EXRlog")))
+        Assert.Equal(New XYZ(25, 0, 0).ToString(), Point(doc, 41).ToString())
+        Assert.Equal("HSS6X6X3/8", Element(Of FamilyInstance)(doc, 45).Symbol.Name)
+        Assert.Equal(-1000.0, Element(Of Autodesk.Revit.DB.Structure.PointLoad)(doc, 70).Parameter(BuiltInParameter.LOAD_FORCE_FZ).AsDouble(), 6)
+        Dim log As String = File.ReadAllText(Path.ChangeExtension(doc.PathName, "EXRlog"))
+        For Each entry In {"Changed Beam section for element 45 from W12X26 to HSS6X6X3/8", "Changed Point Load magnitude for element 70", "41 by 1.00 ft, 0.00ft, 0.50ft"}
+            Assert.Contains(entry, log)
+        Next
+        Assert.DoesNotContain("material", log)
     End Sub
+
     ''' <summary>What the project changed after the export is set back from the .EXR: a section, a load value;
-    ''' an element missing from the project is added again, one missing from the .EXR is deleted.</summary>
+    ''' and a beam and a wall the analysis program marks as new are added.</summary>
     <Fact>
     Public Sub UpdateRestoresSectionsLoadsAndElements()
         Dim exr As String = Nothing
-        ' The analysis program's changes: beam 47 is marked as one of its new lines (id -1), and deleted in the project.
-        Dim doc = ExportSample(exr, Sub() modExport.RevitProjectLines(Array.FindIndex(modExport.RevitProjectLines, Function(l) l.ID = 47)).ID = -1)
+        ' The analysis program's marks: beam 47 as one of its new lines (id -1), the wall as a new wall (id -10000); both are deleted in the project.
+        Dim doc = ExportSample(exr, Sub()
+                                        modExport.RevitProjectLines(Array.FindIndex(modExport.RevitProjectLines, Function(l) l.ID = 47)).ID = -1
+                                        modExport.RevitProjectWalls(1).ID = -10000
+                                    End Sub)
         Change(doc, Sub()
                         Dim column = Element(Of FamilyInstance)(doc, 41)
                         column.Symbol = DirectCast(column.Symbol.Duplicate("W10X60"), FamilySymbol)
                         Element(Of Autodesk.Revit.DB.Structure.PointLoad)(doc, 70).Parameter(BuiltInParameter.LOAD_FORCE_FZ).Set(-1000.0)
-                        doc.Delete(New List(Of ElementId) From {New ElementId(47)})
+                        doc.Delete(New List(Of ElementId) From {New ElementId(47), New ElementId(50)})
                     End Sub)
         Dim run = Update(doc, exr, False)
         Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, run.Result)
@@ -84,6 +109,8 @@ Public Class ImportUpdateTests
             Where(Function(f) f.StructuralType = Autodesk.Revit.DB.Structure.StructuralType.Beam).ToList()
         Assert.Equal(4, beams.Count)
         Assert.Contains("Added Beam", File.ReadAllText(Path.ChangeExtension(doc.PathName, "EXRlog")))
+        Assert.Contains("Added Wall", File.ReadAllText(Path.ChangeExtension(doc.PathName, "EXRlog")))
+        Assert.Single(New FilteredElementCollector(doc).OfClass(GetType(Wall)).ToElementIds())
     End Sub
 
     ''' <summary>Cancel in the open dialog or in frmUpdate changes nothing; a selected-only update moves only the selected elements back.</summary>

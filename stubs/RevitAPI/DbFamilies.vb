@@ -118,7 +118,8 @@ Namespace Autodesk.Revit.DB
                     Dim p = AddParameter(bip)
                     If p.StorageType = StorageType.Double Then p.Value = 0.0
                     If p.StorageType = StorageType.Integer Then p.Value = 0
-                    If p.StorageType = StorageType.ElementId Then p.Value = ElementId.InvalidElementId
+                    ' An ElementId parameter the type also has (its structural material) starts with the type's value.
+                    If p.StorageType = StorageType.ElementId Then p.Value = If(If(mDocument?.GetElement(TypeId)?.Parameter(bip)?.Value, Nothing), ElementId.InvalidElementId)
                 End If
             Next
         End Sub
