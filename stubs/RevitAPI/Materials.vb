@@ -107,11 +107,15 @@ Namespace Autodesk.Revit.DB
             Return NamedElements.CopyElement(Me, name)
         End Function
 
+        ' PROPERTY_SET_MASS_DENSITY (a name only the add-in uses) holds the unit weight, as its caller writes it: the
+        ' asset's density (kg/ft³) times g in ft/s².
+        Private Const Gravity As Double = 32.174
+
         Public Function GetStructuralAsset() As StructuralAsset
             Dim a As New StructuralAsset(Name, CType(Parameter(BuiltInParameter.PROPERTY_SET_ASSET_CLASS).AsInteger(), StructuralAssetClass)) With {
                 .Behavior = CType(Parameter(BuiltInParameter.PROPERTY_SET_MATERIAL_BEHAVIOR).AsInteger(), StructuralBehavior),
                 .YoungModulus = ReadVector(0), .PoissonRatio = ReadVector(1), .ShearModulus = ReadVector(2), .ThermalExpansionCoefficient = ReadVector(3),
-                .Density = Parameter(BuiltInParameter.PROPERTY_SET_MASS_DENSITY).AsDouble(),
+                .Density = Parameter(BuiltInParameter.PROPERTY_SET_MASS_DENSITY).AsDouble() / Gravity,
                 .ConcreteCompression = Parameter(BuiltInParameter.PROPERTY_SET_CONCRETE_COMPRESSION).AsDouble(),
                 .Lightweight = Parameter(BuiltInParameter.PROPERTY_SET_LIGHTWEIGHT).AsInteger() <> 0,
                 .ConcreteShearStrengthReduction = Parameter(BuiltInParameter.PROPERTY_SET_SHEAR_STRENGTH_REDUCTION).AsDouble(),
@@ -144,7 +148,7 @@ Namespace Autodesk.Revit.DB
                     Parameter(Vectors(i)(k + 1)).Value = values(i)(k)
                 Next
             Next
-            Parameter(BuiltInParameter.PROPERTY_SET_MASS_DENSITY).Value = a.Density
+            Parameter(BuiltInParameter.PROPERTY_SET_MASS_DENSITY).Value = a.Density * Gravity
             Parameter(BuiltInParameter.PROPERTY_SET_CONCRETE_COMPRESSION).Value = a.ConcreteCompression
             Parameter(BuiltInParameter.PROPERTY_SET_LIGHTWEIGHT).Value = If(a.Lightweight, 1, 0)
             Parameter(BuiltInParameter.PROPERTY_SET_SHEAR_STRENGTH_REDUCTION).Value = a.ConcreteShearStrengthReduction
