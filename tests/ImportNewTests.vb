@@ -6,13 +6,17 @@ Imports NordeRel
 ''' <summary>Import job: clsZENLELIXNewModel reads an .EXR, here one exported from the sample project, into an empty project.</summary>
 Public Class ImportNewTests
 
-    Private Shared Function Export() As String
+    ''' <summary>Exports the sample; edit, when given, changes the records just before they are written.</summary>
+    Private Shared Function Export(Optional edit As Action = Nothing) As String
         Dim project As String = CommandRun.CopySample()
         Dim exr As String = Path.Combine(Path.GetDirectoryName(project), "Model.EXR")
         Dim run = New CommandRun().
             Answer("Export to Update Existing ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
             Answer("Exporting to Create New ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
-            Answer("Save EXR File", CommandRun.ChooseFile(exr)).
+            Answer("Save EXR File", Function(f)
+                                        edit?.Invoke()
+                                        Return CommandRun.ChooseFile(exr)(f)
+                                    End Function).
             Run(New ExportEtabsCommand(), Document.Open(project))
         Assert.Equal(Result.Succeeded, run.Result)
         Return exr
@@ -71,6 +75,22 @@ Public Class ImportNewTests
         For Each written In {"ModelSharedParametersFile.txt", "Model.EXRlog", "Model.xml"}
             Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(exr), written)), written)
         Next
+    End Sub
+
+    ''' <summary>A section no library has is imported with the default type of its kind, and the log says so.</summary>
+    <Fact>
+    Public Sub UnknownSectionsTakeTheDefaultType()
+        Dim exr As String = Export(Sub()
+                                       modExport.RevitProjectLines(1).Section.Name = "W99X999"
+                                       modExport.RevitProjectLines(9).Section.Name = "XYZ99"
+                                   End Sub)
+        Dim doc As Document = RevitHost.Program.OpenProject(Path.Combine(Path.GetDirectoryName(exr), "New.rvt"))
+        Assert.Equal(Result.Succeeded, Import(doc, exr).Result)
+        Dim frames = All(Of FamilyInstance)(doc)
+        Assert.Equal({"12 x 18", "W10X49", "12 x 24"}, {frames(0).Symbol.Name, frames(1).Symbol.Name, frames(8).Symbol.Name})
+        Dim log As String = File.ReadAllText(Path.ChangeExtension(exr, "EXRlog"))
+        Assert.Contains("Replacing unavailable 'W99X999' with default  type '12 x 18'", log)
+        Assert.Contains("Replacing unavailable 'XYZ99' with default  type '12 x 24'", log)
     End Sub
 
     ''' <summary>Cancel in the open dialog or in the options form, or a file that isn't an .EXR, leaves the project as it was.</summary>
