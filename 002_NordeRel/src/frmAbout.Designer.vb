@@ -87,7 +87,6 @@ Partial Class frmAbout
         '
         Me.cmdLicense.BackColor = System.Drawing.SystemColors.Control
         Me.cmdLicense.Cursor = System.Windows.Forms.Cursors.Default
-        Me.cmdLicense.DialogResult = System.Windows.Forms.DialogResult.Cancel
         Me.cmdLicense.Font = New System.Drawing.Font("Microsoft Sans Serif", 7.8!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.cmdLicense.ForeColor = System.Drawing.SystemColors.ControlText
         Me.cmdLicense.Location = New System.Drawing.Point(116, 281)

@@ -29,6 +29,14 @@ Public Module Program
     End Class
 
     Function Main(args As String()) As Integer
+        ' Revit is a native program: an add-in in it finds no managed entry assembly, so My.Application.Info names the
+        ' add-in's own folder. The host runs in a second application domain, which has none either.
+        If AppDomain.CurrentDomain.IsDefaultAppDomain() Then
+            Dim revit As AppDomain = AppDomain.CreateDomain("Revit", Nothing, AppDomain.CurrentDomain.SetupInformation)
+            revit.SetData("args", args)
+            revit.DoCallBack(Sub() AppDomain.CurrentDomain.SetData("exit", Main(DirectCast(AppDomain.CurrentDomain.GetData("args"), String()))))
+            Return CInt(revit.GetData("exit"))
+        End If
         Dim positional As New List(Of String)
         Dim selected As New List(Of ElementId)
         Dim i As Integer = 0
