@@ -26,23 +26,17 @@ Public Class SmallJobsTests
 
     <Fact>
     Public Sub AboutBoxShowsTheRefusedLicence()
-        Dim project As String = CommandRun.CopySample()
-        Dim exr As String = Path.Combine(Path.GetDirectoryName(project), "Model.EXR")
-        Call New CommandRun().Answer(ExportTitle, CommandRun.Click("cmdOK")).
-            Answer("Exporting to Create New ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
-            Answer("Save EXR File", CommandRun.ChooseFile(exr)).Run(New ExportEtabsCommand(), Document.Open(project))
         Dim shown As String = ""
         Dim run = New CommandRun().
-            Answer("Open EXR File", CommandRun.ChooseFile(exr)).
-            Answer("Import to Create New Revit Project from ETABS/SAFE/SAP2000", ClickLater("cmdAbout")).
+            Answer(ExportTitle, ClickLater("cmdAbout")).
             Answer("About CydeRen", ClickLater("cmdLicense")).
             Answer("License Info", Function(f)
                                        shown = String.Join(" ", {"lblLicense", "lblVersion", "lblDays"}.Select(Function(n) CommandRun.FindControl(Of Label)(f, n).Text))
                                        Return CommandRun.Click("cmdOK")(f)
                                    End Function).
             Answer("About CydeRen", CommandRun.Click("cmdOK")).
-            Answer("Import to Create New Revit Project from ETABS/SAFE/SAP2000", CommandRun.Click("cmdCancel")).
-            Run(New clsZENLELIXNewModel(), New Document())
+            Answer(ExportTitle, CommandRun.Click("cmdCancel")).
+            Run(New ExportEtabsCommand(), Document.Open(CommandRun.CopySample()))
         Assert.Equal("CydeRen 2019.0 0", shown)
         Assert.Equal(Result.Cancelled, run.Result)
         Assert.Empty(run.Messages)

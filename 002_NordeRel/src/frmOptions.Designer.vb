@@ -35,6 +35,7 @@ Partial Class frmOptions
         Me.chkSelection = New System.Windows.Forms.CheckBox()
         Me.cmdOK = New System.Windows.Forms.Button()
         Me.cmdCancel = New System.Windows.Forms.Button()
+        Me.cmdAbout = New System.Windows.Forms.Button()
         Me.gbxObjects.SuspendLayout()
         Me.SuspendLayout()
         '
@@ -147,7 +148,7 @@ Partial Class frmOptions
         '
         'cmdOK
         '
-        Me.cmdOK.Location = New System.Drawing.Point(56, 195)
+        Me.cmdOK.Location = New System.Drawing.Point(106, 195)
         Me.cmdOK.Name = "cmdOK"
         Me.cmdOK.Size = New System.Drawing.Size(88, 27)
         Me.cmdOK.TabIndex = 11
@@ -155,11 +156,19 @@ Partial Class frmOptions
         '
         'cmdCancel
         '
-        Me.cmdCancel.Location = New System.Drawing.Point(156, 195)
+        Me.cmdCancel.Location = New System.Drawing.Point(200, 195)
         Me.cmdCancel.Name = "cmdCancel"
         Me.cmdCancel.Size = New System.Drawing.Size(88, 27)
         Me.cmdCancel.TabIndex = 12
         Me.cmdCancel.Text = "Cancel"
+        '
+        'cmdAbout
+        '
+        Me.cmdAbout.Location = New System.Drawing.Point(12, 195)
+        Me.cmdAbout.Name = "cmdAbout"
+        Me.cmdAbout.Size = New System.Drawing.Size(88, 27)
+        Me.cmdAbout.TabIndex = 13
+        Me.cmdAbout.Text = "About..."
         '
         'frmOptions
         '
@@ -172,6 +181,7 @@ Partial Class frmOptions
         Me.Controls.Add(Me.chkSelection)
         Me.Controls.Add(Me.cmdOK)
         Me.Controls.Add(Me.cmdCancel)
+        Me.Controls.Add(Me.cmdAbout)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
         Me.MinimizeBox = False
@@ -197,4 +207,5 @@ Partial Class frmOptions
     Friend WithEvents chkSelection As System.Windows.Forms.CheckBox
     Public WithEvents cmdOK As System.Windows.Forms.Button
     Public WithEvents cmdCancel As System.Windows.Forms.Button
+    Friend WithEvents cmdAbout As System.Windows.Forms.Button
 End Class
