@@ -30,6 +30,20 @@ Friend Class CommandRun
         Return target
     End Function
 
+    ''' <summary>Exports the document with ExportEtabsCommand to exr, answering its windows with OK; edit, when given, changes
+    ''' the records just before they are written.</summary>
+    Friend Shared Sub Export(doc As Document, exr As String, Optional edit As Action = Nothing)
+        Dim run = New CommandRun().
+            Answer("Export to Update Existing ETABS SAFE or SAP2000 Model", Click("cmdOK")).
+            Answer("Exporting to Create New ETABS SAFE or SAP2000 Model", Click("cmdOK")).
+            Answer("Save EXR File", Function(f)
+                                        edit?.Invoke()
+                                        Return ChooseFile(exr)(f)
+                                    End Function).
+            Run(New NordeRel.ExportEtabsCommand(), doc)
+        Xunit.Assert.Equal(Result.Succeeded, run.Result)
+    End Sub
+
     ''' <summary>When a window titled <paramref name="title"/> shows, runs <paramref name="act"/> on it (on its
     ''' thread); the answer is used up when it returns True, else tried again.</summary>
     Friend Function Answer(title As String, act As Func(Of Form, Boolean)) As CommandRun

@@ -10,15 +10,7 @@ Public Class ImportNewTests
     Private Shared Function Export(Optional edit As Action = Nothing) As String
         Dim project As String = CommandRun.CopySample()
         Dim exr As String = Path.Combine(Path.GetDirectoryName(project), "Model.EXR")
-        Dim run = New CommandRun().
-            Answer("Export to Update Existing ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
-            Answer("Exporting to Create New ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
-            Answer("Save EXR File", Function(f)
-                                        edit?.Invoke()
-                                        Return CommandRun.ChooseFile(exr)(f)
-                                    End Function).
-            Run(New ExportEtabsCommand(), Document.Open(project))
-        Assert.Equal(Result.Succeeded, run.Result)
+        CommandRun.Export(Document.Open(project), exr, edit)
         Return exr
     End Function
 

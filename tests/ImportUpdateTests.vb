@@ -7,10 +7,8 @@ Public Class ImportUpdateTests
 
     ''' <summary>Exports the sample project (or a changed copy of it) to an .EXR and returns the sample's (unchanged) document.</summary>
     Private Shared Function ExportSample(ByRef exr As String, Optional edit As Action = Nothing, Optional changeCopy As Action(Of Document) = Nothing) As Document
-        Dim project As String = Path.Combine(CommandRun.NewFolder(), "Sample.rvt")
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Samples", "Sample.rvt"), project)
-        Dim target As String = Path.ChangeExtension(project, "exr")
-        exr = target
+        Dim project As String = CommandRun.CopySample()
+        exr = Path.ChangeExtension(project, "exr")
         Dim doc As Document = Document.Open(project)
         Dim exported As Document = doc
         If changeCopy IsNot Nothing Then
@@ -18,15 +16,7 @@ Public Class ImportUpdateTests
             changeCopy(exported)
             exported.Save(Path.Combine(Path.GetDirectoryName(project), "Copy.rvt"))
         End If
-        Dim run = New CommandRun().
-            Answer("Export to Update Existing ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
-            Answer("Exporting to Create New ETABS SAFE or SAP2000 Model", CommandRun.Click("cmdOK")).
-            Answer("Save EXR File", Function(f)
-                                        If edit IsNot Nothing Then edit()
-                                        Return CommandRun.ChooseFile(target)(f)
-                                    End Function).
-            Run(New ExportEtabsCommand(), exported)
-        Assert.Equal(Autodesk.Revit.UI.Result.Succeeded, run.Result)
+        CommandRun.Export(exported, exr, edit)
         Return doc
     End Function
 

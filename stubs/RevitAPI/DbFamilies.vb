@@ -119,7 +119,7 @@ Namespace Autodesk.Revit.DB
                     If p.StorageType = StorageType.Double Then p.Value = 0.0
                     If p.StorageType = StorageType.Integer Then p.Value = 0
                     ' An ElementId parameter the type also has (its structural material) starts with the type's value.
-                    If p.StorageType = StorageType.ElementId Then p.Value = If(If(mDocument?.GetElement(TypeId)?.Parameter(bip)?.Value, Nothing), ElementId.InvalidElementId)
+                    If p.StorageType = StorageType.ElementId Then p.Value = If(mDocument?.GetElement(TypeId)?.Parameter(bip)?.Value, ElementId.InvalidElementId)
                 End If
             Next
         End Sub
