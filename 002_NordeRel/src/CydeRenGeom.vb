@@ -230,7 +230,7 @@ Friend Module CydeRenGeom
     Friend Function SameDBXYZs(ByVal pt1 As XYZ, ByVal pt2 As XYZ, ByVal tol As Double) As Boolean
         Return (Math.Abs(pt1.X - pt2.X) <= tol AndAlso
                 Math.Abs(pt1.Y - pt2.Y) <= tol AndAlso
-                Math.Abs(pt1.Z - pt2.Z) < tol)
+                Math.Abs(pt1.Z - pt2.Z) <= tol)
     End Function
     ''' <summary>
     ''' Signed area projected onto normal: positive when the corners run counterclockwise seen from
