@@ -84,7 +84,7 @@ Module RevitDBUtils
         If Not (File.Exists(FrameMappingFullFilename)) Then Return True
         Try
             ' Open mapping file
-            Dim SR As New StreamReader(FrameMappingFullFilename)
+            Using SR As New StreamReader(FrameMappingFullFilename)
             Dim lineText As String = ""
             Dim First As Boolean = False
             ' Lines before the header are skipped. The header line itself must also carry the
@@ -151,6 +151,7 @@ Module RevitDBUtils
                     End If
                 End If
             Loop
+            End Using
         Catch
             ' Any exception while reading, not only a failure to open, ends the load here. Entries
             ' read so far stay in the dictionaries.
@@ -182,7 +183,7 @@ Module RevitDBUtils
             End If
         Next
 
-        If counts.Item("="c) <> 1 And counts.Item("'"c) <> 4 Then
+        If counts.Item("'"c) <> 4 Then
             lineIgnored = True
             Return False
         End If
@@ -454,10 +455,13 @@ Module RevitDBUtils
                 End If
             Next
             level += 1
-            For Each subDirectory As String In Directory.GetDirectories(aLibraryDir)
-                AddFamilyFileNamesToDictionary(subDirectory, familyFilenames)
-            Next
-            level -= 1
+            Try
+                For Each subDirectory As String In Directory.GetDirectories(aLibraryDir)
+                    AddFamilyFileNamesToDictionary(subDirectory, familyFilenames)
+                Next
+            Finally
+                level -= 1
+            End Try
         End If
     End Sub
 
