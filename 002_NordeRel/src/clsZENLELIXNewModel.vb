@@ -115,6 +115,7 @@ Public Class clsZENLELIXNewModel
                 ' Gives names such as "Import from ETABS/SAFE/SAP2000 as new Revit Project...1/2".
                 TransactionName = StatusForm.Text & "1/2"
                 Dim t As New Transaction(commandData.Application.ActiveUIDocument.Document, TransactionName)
+                Try
                 t.Start()
 
                 'The intial version of each shared parameter is saved to User/appdata/local/Autodesk/Revit/Addins/2016
@@ -373,6 +374,11 @@ Public Class clsZENLELIXNewModel
                 t.Commit()
                 ' Reaching this commit is the only way the import is kept.
                 tg.Commit()
+                Catch
+                    ' Disposing a started transaction rolls it back before the group is disposed.
+                    t.Dispose()
+                    Throw
+                End Try
             End Using
 
             GC.Collect()
@@ -381,6 +387,8 @@ Public Class clsZENLELIXNewModel
         Catch ex As Exception
             AddWarning(ex.Message, 0, "create new Revit project")
             WrapUpEXRImport()
+            message = ex.Message
+            Return Result.Failed
         End Try
 
         Return Result.Succeeded
