@@ -73,7 +73,7 @@ Public Class frmFloorMapping
         ' FillData's Rows.Add raises this event during load, so the flag keeps it from writing
         ' back into the dictionary FillData is still enumerating. Row or column -1 means a header
         ' cell.
-        If FormLoadingDone = False Or e.RowIndex = -1 Or e.ColumnIndex = -1 Then GoTo exitHandler
+        If FormLoadingDone = False Or e.RowIndex = -1 Or e.ColumnIndex = -1 Or e.ColumnIndex <> 1 Then GoTo exitHandler
         zenlelixSection = Me.dgv.Rows(e.RowIndex).Cells(0).Value.ToString
         revitSection = Me.dgv.CurrentCell.Value.ToString
 
