@@ -251,7 +251,7 @@ Friend Class frmFrameMapping
     Private Sub ComboBox_SelectedIndexChanged(sender As Object, e As EventArgs)
         Dim cb As DataGridViewComboBoxEditingControl = DirectCast(sender, DataGridViewComboBoxEditingControl)
 
-        If cb IsNot Nothing Then
+        If cb IsNot Nothing AndAlso cb.SelectedItem IsNot Nothing Then
 
             ' Writing the choice straight to the cell raises CellValueChanged at once, without
             ' waiting for the edit to end.
