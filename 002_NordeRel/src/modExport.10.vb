@@ -48,6 +48,7 @@ Partial Module modExport
         Catch ex As Exception
             ' Errors are reported as warnings against the element so that the export can go on.
             AddWarning(ex.Message, famInstance.Id.IntegerValue, " retrieve material properties")
+            Return 0
         End Try
 
         Return i
@@ -295,9 +296,9 @@ Partial Module modExport
                     If CydeRenGeom.SamePoints(RevitProjectArcs(Iloop).endPtX, RevitProjectArcs(Iloop).endPtY, RevitProjectArcs(Iloop).endPtZ,
                                   endPtX, endPtY, endPtZ) Then
 
-                        If Not (Math.Abs(RevitProjectArcs(Iloop).normalX - normalx) < 0.00001) Then Exit For
-                        If Not (Math.Abs(RevitProjectArcs(Iloop).normalY - normaly) < 0.00001) Then Exit For
-                        If Not (Math.Abs(RevitProjectArcs(Iloop).normalZ - normalz) < 0.00001) Then Exit For
+                        If Not (Math.Abs(RevitProjectArcs(Iloop).normalX - normalx) < 0.00001) Then Continue For
+                        If Not (Math.Abs(RevitProjectArcs(Iloop).normalY - normaly) < 0.00001) Then Continue For
+                        If Not (Math.Abs(RevitProjectArcs(Iloop).normalZ - normalz) < 0.00001) Then Continue For
 
                         Return Iloop
                     End If
