@@ -167,8 +167,8 @@ Partial Module modExport
         ' This runs before any field is read, so the element is added even when the case is later
         ' rejected.
         XMLMainElementAdd("LoadCase", "9", 0, Nothing, Nothing)
-        ' This runs before the Try. A case that fails afterwards still advances the count and
-        ' leaves its slot partly filled.
+        ' This runs before the Try. A case that fails afterwards has the count taken back in the
+        ' Catch, so its partly filled slot is not counted and is reused by the next case.
         NumberRevitProjectLoadCases += 1
         Dim loadNatureId As ElementId = Nothing
         Dim loadSubCategory As ElementId = Nothing
@@ -203,6 +203,7 @@ Partial Module modExport
             End With
         Catch ex As Exception
             AddWarning(ex.Message, LoadCase.Id.IntegerValue, "update load case")
+            NumberRevitProjectLoadCases -= 1
             Return False
         End Try
         ' Shows the number of cases processed so far against MaxRevitLoadCases.
