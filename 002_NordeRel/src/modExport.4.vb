@@ -354,7 +354,7 @@ Partial Module modExport
                         ' If materialWall is Nothing here, the exception is swallowed by the Catch
                         ' below and the layer keeps its earlier id.
                         aRvtWall.Section.LayerMaterialID(iLayerIndex + 1) = materialWall.Id.IntegerValue
-                        ExportOneMaterialFromFloor(idWallMaterial)
+                        ExportOneMaterialFromFloor(materialWall.Id)
                         bExportedLayerMaterial = True
                     End If
                 Catch ex As Exception
@@ -620,11 +620,15 @@ Partial Module modExport
                 ArcNoW = ExportOneArc(TryCast(curve, Arc))
                 ' An arc is stored by its two end points only, with its arc number on the first
                 ' point.
-                polygon = New List(Of XYZ) From {curve.GetEndPoint(0), curve.GetEndPoint(1)}
+                polygon = New List(Of XYZ) From {startPoint, EndPoint}
             Else
                 'find if there is an arc
                 'revit 2009 does not need this code
-                polygon = New List(Of XYZ)(curve.Tessellate())
+                Dim tessellated As List(Of XYZ) = New List(Of XYZ)(curve.Tessellate())
+                If Not SameDBXYZs(curve.GetEndPoint(0), startPoint, 0.01) Then
+                    tessellated.Reverse()
+                End If
+                polygon = tessellated
             End If
             For n As Integer = 0 To polygon.Count - 1
                 ' j counts points within the current area and the arrays grow by one per point, so
