@@ -329,7 +329,6 @@ Partial Module modExport
 
 		If Open Is Nothing Then Return False
 
-		modXMLWriter.XMLMainElementAdd("Opening", "8", 0, Nothing, Nothing)
 		Dim openCategory As Category = [Open].Category
 		' A missing category gives -1, which matches none of the skipped ids.
 		Dim categoryId As Integer = If(openCategory IsNot Nothing, openCategory.Id.IntegerValue, -1)
@@ -350,7 +349,7 @@ Partial Module modExport
 
 		modXMLWriter.XMLMainElementAdd("Opening", "8", 0, Nothing, Nothing)
 
-		' The slot is claimed before it is filled, and the count is not reduced if filling fails.
+		' The slot is claimed before it is filled, and the count is reduced again if filling fails.
 		NumberRevitProjectFloors = NumberRevitProjectFloors + 1
 		Try
 			With RevitProjectFloors(NumberRevitProjectFloors)
@@ -382,6 +381,7 @@ Partial Module modExport
 			End With
 		Catch ex As Exception
 			AddWarning(ex.Message, [Open].Id.IntegerValue, "export floor opening")
+			NumberRevitProjectFloors = NumberRevitProjectFloors - 1
 			Return False
 		End Try
 
