@@ -38,10 +38,10 @@ Partial Module modExport
             startGeometryOffsetY = par.AsDouble
         End If
         ' The end offsets copy the start offsets. Separate END1 values are read only in the
-        ' column-style branch below.
+        ' beam-style branch below.
         endGeometryOffsetZ = startGeometryOffsetZ
         endGeometryOffsetY = startGeometryOffsetY
-        If Not connectionWithOffsetParameters Then
+        If connectionWithOffsetParameters Then
             par = fam.Parameter(BuiltInParameter.STRUCTURAL_BEAM_END1_ELEVATION)
             If Not par Is Nothing Then
                 endGeometryOffsetZ = par.AsDouble
@@ -416,7 +416,7 @@ Private Sub ExportOneSectionParameters(ByRef Section As modVer3.rvtSection, para
         SetDoubleFromParameter(outMaterial.ConcreteShearStrengthReduction, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_SHEAR_STRENGTH_REDUCTION), 1)
         SetDoubleFromParameter(outMaterial.SteelMinimumYieldStress, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_YIELD_STRESS), 0.334554)
         SetDoubleFromParameter(outMaterial.SteelMinimumTensileStrength, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_MINIMUM_TENSILE_STRESS), 0.334554)
-        SetDoubleFromParameter(outMaterial.SteelReductionFactor, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_REDUCTION_FACTOR), 0.334554)
+        SetDoubleFromParameter(outMaterial.SteelReductionFactor, inMaterial.Parameter(BuiltInParameter.STRUCTURAL_MATERIAL_PARAM_REDUCTION_FACTOR), 1)
     End Sub
 
     ''' <summary>
