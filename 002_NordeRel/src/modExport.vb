@@ -239,11 +239,10 @@ Partial Module modExport
                         ExportOnePointLoad(TryCast(e, PointLoad))
                     End If
                 End If
+                If k Mod 25 = 0 Then
+                    System.Windows.Forms.Application.DoEvents()
+                End If
             Next
-
-            If k Mod 25 = 0 Then
-                System.Windows.Forms.Application.DoEvents()
-            End If
 
             ' Reached only when nothing threw.
             sForm.lstActivity.Items.Add("Done...Press 'OK' to continue.")
