@@ -675,6 +675,10 @@ SortedDictionary(Of Integer, ElementId)
             sForm.lstActivity.Items.Add("Done...Press 'OK' to continue.")
         Catch ex As Exception
             AddWarning(ex.Message, 0, "update data to Revit")
+            ' Disposing a started transaction rolls it back.
+            If tUpdateProject1 IsNot Nothing Then
+                tUpdateProject1.Dispose()
+            End If
         End Try
 
     End Sub
