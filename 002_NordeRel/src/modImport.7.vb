@@ -444,7 +444,7 @@ Partial Module modImport
                 Dim zenlelixMaterialNo As Integer = If((revitLineIndex > 0) And (isPrecastSlab = False), Math.Max(AutodeskModel.RevitLines(revitLineIndex).MatNo, AutodeskModel.RevitLines(revitLineIndex).Section.MatNo), 0)
                 ' A line lying inside another line object is erased. Its index is returned so the
                 ' caller can act on it.
-                If revitLineIndex > 0 AndAlso String.IsNullOrEmpty(IsLineObjectWithinOtherLineObject(revitLineIndex, AutodeskModel)) = False Then
+                If revitLineIndex > 0 AndAlso (isPrecastSlab = False) AndAlso String.IsNullOrEmpty(IsLineObjectWithinOtherLineObject(revitLineIndex, AutodeskModel)) = False Then
                     eraseIt = True
                     Return New List(Of Integer) From {revitLineIndex}
                 End If
