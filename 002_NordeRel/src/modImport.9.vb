@@ -101,21 +101,13 @@ Partial Module modImport
         ' Angles are in radians, so 0.001 is about 0.057 degrees.
         Const tolerance As Double = 0.001
         Dim success As Boolean = False
-        Dim param As Parameter = famInstance.Parameter(BuiltInParameter.Z_JUSTIFICATION)
+        Dim param As Parameter = famInstance.Parameter(BuiltInParameter.STRUCTURAL_BEND_DIR_ANGLE)
         Dim oldangle As Double = 0
         If param IsNot Nothing Then
             oldangle = param.AsDouble
             ' A parameter is accepted if it is writable, or if it is read-only but already within
-            ' tolerance of the target. Otherwise the next candidate is tried: Z_JUSTIFICATION,
-            ' then STRUCTURAL_BEND_DIR_ANGLE, then the angle parameter looked up by name.
+            ' tolerance of the target. Otherwise the angle parameter looked up by name is tried.
             success = Not param.IsReadOnly Or param.StorageType = StorageType.Double AndAlso Math.Abs(oldangle - rot) < tolerance
-        End If
-        If Not success Then
-            param = famInstance.Parameter(BuiltInParameter.STRUCTURAL_BEND_DIR_ANGLE)
-            If param IsNot Nothing Then
-                oldangle = param.AsDouble
-                success = Not param.IsReadOnly Or param.StorageType = StorageType.Double AndAlso Math.Abs(oldangle - rot) < tolerance
-            End If
         End If
 
         If Not success Then
@@ -433,6 +425,12 @@ Partial Module modImport
             Return levelsDictionary(z)
         End If
 
+        For Each pair As KeyValuePair(Of Double, Level) In levelsDictionary
+            If Math.Abs(z - pair.Key) <= 0.01 Then 'z within tolerance of a level
+                Return pair.Value
+            End If
+        Next
+
         Dim zbot As Double = levelsDictionary.First.Key
         Dim lbot As Level = levelsDictionary.First.Value
 
@@ -441,8 +439,8 @@ Partial Module modImport
             Dim llevel As Level = pair.Value
             ' Levels are walked in dictionary order, with each pair tested against the previous
             ' level. Example with levels 0, 3 and 6: z = 4.5 returns level 3 when getBelow is set,
-            ' otherwise level 6. A z within 0.01 below a level key, without equalling it, falls
-            ' outside that interval.
+            ' otherwise level 6. A z within 0.01 of a level key has already been matched to
+            ' that level above.
             If z > zbot And z < eleva - 0.01 Then ' z is between the two levels
                 If getBelow Then
                     Return lbot
