@@ -59,6 +59,8 @@ Partial Module modImportNew
                 zenlelixSectionLayer.MaterialId = matId
                 layers = New List(Of CompoundStructureLayer)(1)
                 layers.Add(zenlelixSectionLayer)
+                RevitCompoundStructure.SetLayers(layers)
+                RevitFloorSymbol.SetCompoundStructure(RevitCompoundStructure)
                 Return True
             End If
 
