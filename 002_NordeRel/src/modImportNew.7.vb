@@ -778,6 +778,7 @@ Partial Module modImportNew
                 ' stories are left unchanged.
                 If i <= invalidIndices.Count Then
                     ' Move and/or rename a Revit model level to match an item in the SAP model.
+                    IterationNumber = IterationNumber + 1
                     If StatusForm IsNot Nothing Then
                         StatusForm.lbl.Text = "Adding Story Level..." + "(" + Trim(Str(IterationNumber)) + "/" + Trim(Str(NumberLevels)) + ")"
                         StatusForm.Refresh()
@@ -803,7 +804,9 @@ Partial Module modImportNew
                 ' Code updated 2018.03.12
                 lev = Level.Create(pApplication.ActiveUIDocument.Document, SAPElevation)
 
-                lev.Name = label(k)
+                If Not String.IsNullOrEmpty(label(k)) Then
+                    lev.Name = label(k)
+                End If
                 ' Registers the new level by elevation so later elevation lookups find it.
                 levelsDictionary(SAPElevation) = lev
             Next
