@@ -388,8 +388,8 @@ Partial Module modImport
                 If wallsToReplaceIds.ContainsKey(lCISmp) Then _
                     StatusMessage = "to replace " & wallsToReplaceIds.Item(lCISmp).ToString
 
-                LogChange("Added Wall", WallID, StatusMessage)
                 If WallID <> ElementId.InvalidElementId Then
+                    LogChange("Added Wall", WallID, StatusMessage)
                     ' Records the new wall under its export index, so later steps given this map
                     ' see it as placed.
                     etabsWallsInRevit.Item(lCISmp) = WallID
