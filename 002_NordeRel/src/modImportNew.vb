@@ -347,6 +347,7 @@ Partial Friend Module modImportNew
             End If
             Row += 1
         End While
+        tf.Close()
 
         Return answers
     End Function
