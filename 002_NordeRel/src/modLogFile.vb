@@ -112,7 +112,7 @@ Friend Module modLogFile
             End Try
         Loop Until trySuccess Or tryCount > 4
 
-        LogFileOpened = True
+        LogFileOpened = trySuccess
         Return logWriter
     End Function
 
