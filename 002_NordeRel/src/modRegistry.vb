@@ -59,7 +59,11 @@ Module modRegistry
             ' null. A 38-character CLSID reports 39 and is cut back to 38.
             Call RegQueryValueEx(RegKey, "", 0, REG_SZ, "", lDataBufferSize)
             strValue = Space(lDataBufferSize)
-            Call RegQueryValueEx(RegKey, "", 0, REG_SZ, strValue, lDataBufferSize)
+            If RegQueryValueEx(RegKey, "", 0, REG_SZ, strValue, lDataBufferSize) <> ERROR_NONE _
+            Or lDataBufferSize < 1 Then
+                Call RegCloseKey(RegKey)
+                Exit Function
+            End If
             strValue = Left(strValue, lDataBufferSize - 1)
             Call RegCloseKey(RegKey)
 
@@ -76,6 +80,7 @@ Module modRegistry
         If RegOpenKeyEx(HKEY_LOCAL_MACHINE, "Software\Classes\" _
         & "CLSID\" & strValue & "\LocalServer32", 0, KEY_READ, RegKey) = ERROR_NONE Then
 
+            lDataBufferSize = 0
             Call RegQueryValueEx(RegKey, "", 0, REG_SZ, "", lDataBufferSize)
             spath = Space(lDataBufferSize)
             Call RegQueryValueEx(RegKey, "", 0, REG_SZ, spath, lDataBufferSize)
@@ -141,7 +146,7 @@ Module modRegistry
         RegistryQueryValue = False
         ' open the specified key
         If RegOpenKeyEx(rootkey, qkey, _
-            0, KEY_ALL_ACCESS, hKey) = 0 Then
+            0, KEY_READ, hKey) = 0 Then
             ' The buffer is fixed at 512 bytes, and lBytesRequired goes in as its size. A longer
             ' value makes the call fail, so False is returned.
             sBuffer = Space(512) 'allocate a 512-char buffer
@@ -187,9 +192,9 @@ Module modRegistry
         If RegOpenKeyEx(rootkey, ekey, _
             0, KEY_ALL_ACCESS, hKey) = 0 Then
             ' modify the value. Value is passed as a string,
-            ' use Len(Value) as last argument (ValueNameLength)
-            ' if you are not storing a numeric value
-            If RegSetValueEx(hKey, vname, 0, REG_SZ, value, Len(value)) = 0 Then
+            ' use the ANSI byte count of Value plus its null as last
+            ' argument if you are not storing a numeric value
+            If RegSetValueEx(hKey, vname, 0, REG_SZ, value, System.Text.Encoding.Default.GetByteCount(value) + 1) = 0 Then
                 RegistryEditValue = True
             End If
             ' always close the open key
