@@ -202,7 +202,7 @@ Partial Module modVer3
             While aboveIdx <> -1 AndAlso (Not isColumnSplicedAtBase(aboveIdx, topSpliceHeight) And ConsistentColumnProperties(idx, aboveIdx))
                 idx = aboveIdx
                 merged.Add(idx)
-                z2 = RevitLines(idx).z2
+                z2 = Max(RevitLines(idx).z1, RevitLines(idx).z2)
                 aboveIdx = ColumnIndexAfter(idx, stackIndices, z2)
             End While
 
@@ -221,7 +221,7 @@ Partial Module modVer3
                 ' The neighbours count as stacked only if the lower member's top is within 0.01 of
                 ' this bottom. For example, top 10.005 and bottom 10.0 are adjacent, while top
                 ' 10.02 is not.
-                If Abs(RevitLines(iPrev).z2 - z1) > 0.01 Then
+                If Abs(Max(RevitLines(iPrev).z1, RevitLines(iPrev).z2) - z1) > 0.01 Then
                     Return -1
                 Else
                     Return iPrev
@@ -239,7 +239,7 @@ Partial Module modVer3
                 Dim iPrev = stackIndices(i + 1)
                 ' The next member up must start within 0.01 of this member's top. Otherwise the
                 ' column ends here.
-                If Abs(RevitLines(iPrev).z1 - z2) > 0.01 Then
+                If Abs(Min(RevitLines(iPrev).z1, RevitLines(iPrev).z2) - z2) > 0.01 Then
                     Return -1
                 Else
                     Return iPrev
