@@ -19,8 +19,8 @@ Partial Module modExport
 
         XMLMainElementAdd("PointLoad", "11", 0, Nothing, Nothing)
 
-        ' The count is raised before the Try, so a load that throws still uses its slot and is
-        ' counted. Its XML element has also already been added.
+        ' The count is raised before the Try and taken back if the load throws. Its XML element
+        ' has already been added.
         NumberRevitProjectPointLoads = NumberRevitProjectPointLoads + 1
 
         Try
@@ -42,6 +42,7 @@ Partial Module modExport
 
         Catch ex As Exception
             AddWarning(ex.Message, revitPointLoad.Id.IntegerValue, "export point load")
+            NumberRevitProjectPointLoads = NumberRevitProjectPointLoads - 1
             ExportOnePointLoad = False
             Exit Function
         End Try
@@ -97,6 +98,7 @@ Partial Module modExport
             End With
         Catch ex As Exception
             AddWarning(ex.Message, revitLineLoad.Id.IntegerValue, "export line load")
+            NumberRevitProjectLineLoads = NumberRevitProjectLineLoads - 1
             ExportOneLineLoad = False
             Exit Function
         End Try
@@ -274,6 +276,7 @@ Partial Module modExport
 
         Catch ex As Exception
             AddWarning(ex.Message, revitAreaLoad.Id.IntegerValue, "export area load")
+            NumberRevitProjectAreaLoads = NumberRevitProjectAreaLoads - 1
             ExportOneAreaLoad = False
             Exit Function
         End Try
@@ -367,6 +370,7 @@ Partial Module modExport
 
         Catch ex As Exception
             AddWarning(ex.Message, loadCombo.Id.IntegerValue, "export load combo")
+            NumberRevitProjectLoadCombos = NumberRevitProjectLoadCombos - 1
             ExportOneLoadCombo = False
             Exit Function
         End Try
@@ -399,6 +403,7 @@ Partial Module modExport
 
         Catch ex As Exception
             AddWarning(ex.Message, revitLevel.Id.IntegerValue, "export level")
+            NumberRevitProjectLevels = NumberRevitProjectLevels - 1
             ExportOneLevel = False
             Exit Function
         End Try

@@ -21,9 +21,9 @@ Partial Module modExport
         XMLMainElementAdd("Wall", "2", 0, Nothing, Nothing)
         'record a new wall 
         NumberRevitProjectWalls = NumberRevitProjectWalls + 1
-        ' The counter and the XML element are already advanced when the Try starts, so a wall that
-        ' fails below still keeps its slot and its count. RevitProjectWalls is not resized here
-        ' and must already hold this index.
+        ' The counter and the XML element are already advanced when the Try starts. A wall that
+        ' fails below gives its count back. RevitProjectWalls is not resized here and must
+        ' already hold this index.
         Try
             'prepare data structures to hold data
             With RevitProjectWalls(NumberRevitProjectWalls)
@@ -183,6 +183,7 @@ Partial Module modExport
             ' A failure is logged as a warning and reported as False, and the progress line is
             ' then not updated.
             Call AddWarning(ex.Message, Wallx.Id.IntegerValue, "export wall")
+            NumberRevitProjectWalls = NumberRevitProjectWalls - 1
             Return False
         End Try
 
@@ -408,6 +409,7 @@ Partial Module modExport
             End With
         Catch ex As Exception
             Call AddWarning(ex.Message, gridx.Id.IntegerValue, "export grid line")
+            NumberRevitProjectGrids = NumberRevitProjectGrids - 1
             Return False
         End Try
 
@@ -546,6 +548,7 @@ Partial Module modExport
             End With
         Catch ex As Exception
             Call AddWarning(ex.Message, Floor.Id.IntegerValue, "export floor")
+            NumberRevitProjectFloors = NumberRevitProjectFloors - 1
             Return False
         End Try
 

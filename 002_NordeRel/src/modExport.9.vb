@@ -180,8 +180,8 @@ Private Sub ExportOneSectionParameters(ByRef Section As modVer3.rvtSection, para
                     PointDepth = par.AsDouble()
             End Select
         Next par
-        ' The count and array grow before the entry is filled, so an exception in the Try leaves
-        ' this slot counted with only the fields set up to that point.
+        ' The count and array grow before the entry is filled. An exception in the Try takes the
+        ' count back, so the partly filled slot is not counted.
         NumberRevitProjectFootings += 1
         ReDim Preserve RevitProjectFootings(NumberRevitProjectFootings)
         Try
@@ -210,6 +210,7 @@ Private Sub ExportOneSectionParameters(ByRef Section As modVer3.rvtSection, para
             End With
         Catch ex As Exception
             AddWarning(ex.Message, familyInstance.Id.IntegerValue, " export footing")
+            NumberRevitProjectFootings -= 1
             Return False
         End Try
         Return True
