@@ -201,13 +201,13 @@ Public Class ExportEtabsCommand
 
         Catch ex As Exception
             ' The outer handler still closes the log and XML files and releases the licence.
-            ' It returns Succeeded even after an error.
             OverAllGlobalError(ex, If(UpdateEtabsModel, "update", "create new") & " ETABS SAFE or SAP2000 model")
             CloseLogFile()
             WriteXMLElements()
             CloseXMLFile()
             ReleaseLicense()
-            Return Autodesk.Revit.UI.Result.Succeeded
+            message = ex.Message
+            Return Autodesk.Revit.UI.Result.Failed
         End Try
 
     End Function

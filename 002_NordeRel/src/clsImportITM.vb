@@ -124,6 +124,7 @@ Imports Autodesk.Revit.UI.Selection
                 ' This first transaction covers the materials, floor and wall sections, and
                 ' the reading of frame sections.
                 Dim t As New Transaction(commandData.Application.ActiveUIDocument.Document, sTransName2)
+                Try
                 t.Start()
                 ' The import can go on without the shared parameters file if the user agrees.
                 ' Answering No discards this transaction.
@@ -214,6 +215,11 @@ Imports Autodesk.Revit.UI.Selection
                     m_TransGroup.Dispose()
                     Return Autodesk.Revit.UI.Result.Cancelled
                 End If
+                Catch
+                    ' Disposing a started transaction rolls it back before the group is disposed.
+                    t.Dispose()
+                    Throw
+                End Try
             End Using
 
             GC.Collect()
@@ -224,7 +230,8 @@ Imports Autodesk.Revit.UI.Selection
         Catch ex As Exception
             OverAllGlobalError(ex, "update Revit project from ETABS SAFE or SAP2000 model")
             WrapUpEXRImport()
-            Return Autodesk.Revit.UI.Result.Succeeded
+            message = ex.Message
+            Return Autodesk.Revit.UI.Result.Failed
         End Try
 
     End Function
