@@ -69,7 +69,7 @@ Public Class frmWallMapping
             Exit Sub
         End If
 
-        If e.RowIndex = -1 Or e.ColumnIndex = -1 Then
+        If e.RowIndex = -1 Or e.ColumnIndex = -1 Or e.ColumnIndex <> 1 Then
             GoTo Exit_routine
         End If
 
