@@ -336,7 +336,9 @@ Partial Module modImport
                 If AutoDeskModel.RevitLevels(k).ID = -1 Then
                     Dim newLevel As Level = Level.Create(pApplication.ActiveUIDocument.Document,
                                                          AutoDeskModel.RevitLevels(k).Elevation)
-                    newLevel.Name = AutoDeskModel.RevitLevels(k).Name
+                    If Not String.IsNullOrEmpty(AutoDeskModel.RevitLevels(k).Name) Then
+                        newLevel.Name = AutoDeskModel.RevitLevels(k).Name
+                    End If
                     levelsDictionary(newLevel.Elevation) = newLevel
                 End If
             Next
