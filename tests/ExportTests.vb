@@ -117,6 +117,31 @@ Public Class ExportTests
                                                        m.NumberRevitWalls, m.NumberRevitFloors, m.NumberRevitGrids, m.NumberRevitLineLoads, m.NumberRevitAreaLoads, m.NumberRevitMaterials))
     End Sub
 
+    ''' <summary>A beam's end offset is its own, and a floor with an edge drawn the other way keeps its outline in order.</summary>
+    <Fact>
+    Public Sub ExportWritesElementsAsDrawn()
+        Dim project As String = CommandRun.CopySample()
+        Dim doc = Document.Open(project)
+        Using t As New Transaction(doc, "draw")
+            t.Start()
+            doc.GetElement(New ElementId(45)).Parameter(BuiltInParameter.STRUCTURAL_BEAM_END1_ELEVATION).Set(0.5)
+            Dim profile As New CurveArray()
+            For Each ends In {({30, 0, 40, 0}), ({40, 10, 40, 0}), ({40, 10, 30, 10}), ({30, 10, 30, 0})}
+                profile.Append(Line.CreateBound(New XYZ(ends(0), ends(1), 12), New XYZ(ends(2), ends(3), 12)))
+            Next
+            doc.Create.NewFloor(profile, DirectCast(doc.GetElement(New ElementId(51)), Floor).FloorType,
+                                DirectCast(doc.GetElement(New ElementId(2)), Level), True, XYZ.BasisZ)
+            t.Commit()
+        End Using
+        CommandRun.Export(doc, Exr(project))
+        Dim m = ReadExr(Exr(project))
+        Dim offsets = m.RevitLines.Single(Function(l) l.ID = 45).AutoSections(0).Parameters
+        Assert.Equal({0.0, 0.5}, {offsets(2).DValue, offsets(3).DValue})
+        Dim a = m.RevitFloors(m.NumberRevitFloors).Areas(1)
+        Assert.Equal("30,0,12 40,0,12 40,0,12 40,10,12 40,10,12 30,10,12 30,10,12 30,0,12",
+                     String.Join(" ", Enumerable.Range(1, a.NumberPoints).Select(Function(i) P(a.Ptx(i), a.Pty(i), a.Ptz(i)))))
+    End Sub
+
     <Theory>
     <InlineData(UpdateTitle)>
     <InlineData(StatusTitle)>

@@ -85,6 +85,15 @@ Public Class ImportNewTests
         Assert.Contains("Replacing unavailable 'XYZ99' with default  type '12 x 24'", log)
     End Sub
 
+    ''' <summary>A beam rotated in the file is rotated (its cross-section rotation, which the export reads).</summary>
+    <Fact>
+    Public Sub RotatedBeamKeepsItsRotation()
+        Dim exr As String = Export(Sub() modExport.RevitProjectLines(6).OrientationAngle = 0.5)
+        Dim doc As Document = RevitHost.Program.OpenProject(Path.Combine(Path.GetDirectoryName(exr), "New.rvt"))
+        Assert.Equal(Result.Succeeded, Import(doc, exr).Result)
+        Assert.Equal(0.5, All(Of FamilyInstance)(doc)(5).Parameter(BuiltInParameter.STRUCTURAL_BEND_DIR_ANGLE).AsDouble(), 6)
+    End Sub
+
     ''' <summary>Cancel in the open dialog or in the options form, or a file that isn't an .EXR, leaves the project as it was.</summary>
     <Fact>
     Public Sub NoExrLeavesTheProjectUnchanged()
