@@ -465,7 +465,7 @@ Partial Module modExport
 
     ''' <summary>
     ''' Gets the rotation angle  using location (most cases) or 
-    ''' STRUCTURAL_BEND_DIR_ANGLE for SOG, SFG and Wall Sweep tools (ZenleLix-41956)
+    ''' STRUCTURAL_BEND_DIR_ANGLE for SOG, SFG and Wall Sweep tools
     ''' </summary>
     Private Function GetFramingMemberRotation(ByVal famInstance As FamilyInstance) As Double
         ' The fallback order is: point-location rotation, then the bend-direction angle, then a
@@ -496,7 +496,7 @@ Partial Module modExport
                     Return param.AsDouble()
 
                 Else
-                    ' look for ZenleLix-41956 Bug Family parameter
+                    ' look for the rotation angle parameter
                     param = famInstance.Parameter(BuiltInParameter.STRUCTURAL_ROTATION_ANGLE)
                     Return If(param IsNot Nothing, param.AsDouble(), 0.0)
                 End If
