@@ -1,7 +1,7 @@
 Imports System.Diagnostics
 Imports System.Xml
 
-''' <summary>001_XMLPlugInFile: the manifest writer, run as a user runs it.</summary>
+''' <summary>XMLPlugInFile: the manifest writer, run as a user runs it.</summary>
 Public Class ManifestTests
 
     Friend Shared ReadOnly ManifestPath As String =
