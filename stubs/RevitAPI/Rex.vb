@@ -14,7 +14,7 @@
 ' These are the names the import writes (modExport.vb's *SectionParameters lists, set by ModifySectionFamilySymbolDimensions).
 '
 ' ESectionType numbers are this stand-in's choice: the add-in exports the numbers 1, 2, 3, 4, 7, 8, 10, 12, 13, 18 and 20
-' (modExport.7.vb IsExportableREXSectionShape), so those carry the shapes modExport.8.vb converts; Unsymmetrical_I_Section,
+' (modExport.Sections.vb IsExportableREXSectionShape), so those carry the shapes modExport.RigidLinksAndReleases.vb converts; Unsymmetrical_I_Section,
 ' for which it builds no parameter list, and the shapes it skips take the other numbers. 0 is "no section".
 
 Namespace REX.ContentGenerator.Families
