@@ -174,7 +174,7 @@ Partial Module modExport
             Dim etabsGUID As String = RetrieveFrameMemberETABSGuids(familyInstance)
             Dim orientationAngle As Double = GetFramingMemberRotation(familyInstance)
 
-            Dim structuralAsset As Autodesk.Revit.DB.StructuralAssetClass = CType(Autodesk.Revit.DB.StructuralAssetClass.Generic, Autodesk.Revit.DB.StructuralAssetClass)
+            Dim structuralAsset As Autodesk.Revit.DB.StructuralAssetClass = Autodesk.Revit.DB.StructuralAssetClass.Generic
             Dim materialIdx As Integer = ExportOneMaterialFromFamilyInstanceAndModel(familyInstance, analyticalModel, structuralAsset)
             Dim frameStructuralType As StructuralType = familyInstance.StructuralType
             Dim firstProjectLine As Integer, lastProjectLine As Integer

@@ -28,7 +28,7 @@ Partial Module modExport
                 .GUIDS.RevitGUID = revitPointLoad.UniqueId
                 .ID = revitPointLoad.Id.IntegerValue
                 RetrieveLoadETABSGUID(revitPointLoad, .GUIDS.ETABSGUID)
-                .LoadCaseName = CType(revitPointLoad, LoadBase).LoadCaseName
+                .LoadCaseName = revitPointLoad.LoadCaseName
                 .X = revitPointLoad.Point.X
                 .Y = revitPointLoad.Point.Y
                 .Z = revitPointLoad.Point.Z
@@ -76,7 +76,7 @@ Partial Module modExport
                 .GUIDS.RevitGUID = revitLineLoad.UniqueId
                 .ID = revitLineLoad.Id.IntegerValue
                 RetrieveLoadETABSGUID(revitLineLoad, .GUIDS.ETABSGUID)
-                .LoadCaseName = CType(revitLineLoad, LoadBase).LoadCaseName
+                .LoadCaseName = revitLineLoad.LoadCaseName
                 .StartX = revitLineLoad.StartPoint.X
                 .StartY = revitLineLoad.StartPoint.Y
                 .StartZ = revitLineLoad.StartPoint.Z
@@ -128,7 +128,7 @@ Partial Module modExport
             With RevitProjectAreaLoads(NumberRevitProjectAreaLoads)
                 .GUIDS.RevitGUID = revitAreaLoad.UniqueId
                 .ID = revitAreaLoad.Id.IntegerValue
-                .LoadCaseName = CType(revitAreaLoad, LoadBase).LoadCaseName
+                .LoadCaseName = revitAreaLoad.LoadCaseName
                 .NumberRefPoints = revitAreaLoad.NumRefPoints
                 RetrieveLoadETABSGUID(revitAreaLoad, .GUIDS.ETABSGUID)
 
