@@ -167,7 +167,7 @@ Public Class ExportEtabsCommand
             Dim ProjectUnits As Units = pApplication.ActiveUIDocument.Document.GetUnits()
             ' This is the fallback when the document returns no Units; otherwise the project's
             ' force display unit is used.
-            Dim ForceUnits As DisplayUnitType = CType(91, DisplayUnitType)
+            Dim ForceUnits As DisplayUnitType = DisplayUnitType.DUT_KIPS
             If ProjectUnits IsNot Nothing Then
                 ForceUnits = ProjectUnits.GetFormatOptions(UnitType.UT_Force).DisplayUnits
             End If

@@ -354,7 +354,7 @@ Partial Module modImport
             ' The parameter is fetched by a built-in id cast from an integer. If the new load has
             ' no such parameter, or the import carries no ETABSGUID, the load is kept without it
             ' and no warning is raised.
-            Dim etabsGUIDParameter As Parameter = localPointLoad.Parameter(CType(-1015083, BuiltInParameter))
+            Dim etabsGUIDParameter As Parameter = localPointLoad.Parameter(BuiltInParameter.LOAD_COMMENTS)
             If etabsGUIDParameter IsNot Nothing Then
                 If Not String.IsNullOrEmpty(ZENLELIXPointLoad.GUIDS.ETABSGUID) Then
                     etabsGUIDParameter.Set(ZENLELIXPointLoad.GUIDS.ETABSGUID)
@@ -807,7 +807,7 @@ Partial Module modImport
 
             ' Same rule as for point loads: the GUID is written only when both the parameter and a
             ' non-empty ETABSGUID exist.
-            Dim etabsGUIDParameter As Parameter = localLineLoad.Parameter(CType(-1015083, BuiltInParameter))
+            Dim etabsGUIDParameter As Parameter = localLineLoad.Parameter(BuiltInParameter.LOAD_COMMENTS)
             If etabsGUIDParameter IsNot Nothing Then
                 If Not String.IsNullOrEmpty(ZENLELIXLineLoad.GUIDS.ETABSGUID) Then
                     etabsGUIDParameter.Set(ZENLELIXLineLoad.GUIDS.ETABSGUID)

@@ -183,7 +183,7 @@ Partial Module modImport
         Dim comment As String = ""
         ' The comment is read from this built-in parameter and passed with the Id and UniqueId to
         ' the lookup. It stays empty when the element lacks the parameter.
-        Dim param As Parameter = aPointLoad.Parameter(CType(-1015083, BuiltInParameter))
+        Dim param As Parameter = aPointLoad.Parameter(BuiltInParameter.LOAD_COMMENTS)
         If param IsNot Nothing Then comment = param.AsString
 
         '   get one point load from the ZenleLix model - if no ZenleLix load is found, delete the revit one.
@@ -221,12 +221,12 @@ Partial Module modImport
                     Dim LoadCaseId As ElementId = FindLoadCaseIdFromName(.LoadCaseName)
                     ' Each call compares against the current value with a 0.01 tolerance. The
                     ' flags are read below to decide whether a magnitude change is logged.
-                    RevitDBUtils.SetDoubleParameter(aPointLoad, CType(-1015010, BuiltInParameter), .Fx, 0.01, sFX)
-                    RevitDBUtils.SetDoubleParameter(aPointLoad, CType(-1015011, BuiltInParameter), .Fy, 0.01, sFY)
-                    RevitDBUtils.SetDoubleParameter(aPointLoad, CType(-1015012, BuiltInParameter), .Fz, 0.01, sFZ)
-                    RevitDBUtils.SetDoubleParameter(aPointLoad, CType(-1015013, BuiltInParameter), .MomentX, 0.01, sMx)
-                    RevitDBUtils.SetDoubleParameter(aPointLoad, CType(-1015014, BuiltInParameter), .MomentY, 0.01, sMy)
-                    RevitDBUtils.SetDoubleParameter(aPointLoad, CType(-1015015, BuiltInParameter), .MomentZ, 0.01, sMz)
+                    RevitDBUtils.SetDoubleParameter(aPointLoad, BuiltInParameter.LOAD_FORCE_FX, .Fx, 0.01, sFX)
+                    RevitDBUtils.SetDoubleParameter(aPointLoad, BuiltInParameter.LOAD_FORCE_FY, .Fy, 0.01, sFY)
+                    RevitDBUtils.SetDoubleParameter(aPointLoad, BuiltInParameter.LOAD_FORCE_FZ, .Fz, 0.01, sFZ)
+                    RevitDBUtils.SetDoubleParameter(aPointLoad, BuiltInParameter.LOAD_MOMENT_MX, .MomentX, 0.01, sMx)
+                    RevitDBUtils.SetDoubleParameter(aPointLoad, BuiltInParameter.LOAD_MOMENT_MY, .MomentY, 0.01, sMy)
+                    RevitDBUtils.SetDoubleParameter(aPointLoad, BuiltInParameter.LOAD_MOMENT_MZ, .MomentZ, 0.01, sMz)
                     'change the load case in which the load applies
                     If LoadCaseId <> ElementId.InvalidElementId AndAlso aPointLoad.LoadCaseId <> LoadCaseId Then
                         aPointLoad.LoadCaseId = LoadCaseId
@@ -291,7 +291,7 @@ Partial Module modImport
         'this routine assumes we are importing geometry from Autodesk model.
 
         Dim comment As String = ""
-        Dim param As Parameter = aLineLoad.Parameter(CType(-1015083, BuiltInParameter))
+        Dim param As Parameter = aLineLoad.Parameter(BuiltInParameter.LOAD_COMMENTS)
         If param IsNot Nothing Then comment = param.AsString
 
         If (ImportDesigns) Then

@@ -149,19 +149,19 @@ Partial Module modImportNew
                 If failLayerAndError.Count > 0 Then
                     Dim errorReason As String = ""
                     Select Case failLayerAndError.First().Value
-                        Case CType(1, CompoundStructureError)
+                        Case CompoundStructureError.CoreTooThin
                             errorReason = "because the core is too thin"
-                        Case CType(15, CompoundStructureError)
+                        Case CompoundStructureError.InvalidMaterialId
                             errorReason = "due to invalid material id"
-                        Case CType(18, CompoundStructureError)
+                        Case CompoundStructureError.InvalidProfileId
                             errorReason = "due to invalid deck profile id"
-                        Case CType(3, CompoundStructureError)
+                        Case CompoundStructureError.MembraneTooThick
                             errorReason = "due to membrane too thick"
-                        Case CType(4, CompoundStructureError)
+                        Case CompoundStructureError.NonmembraneTooThin
                             errorReason = "because a non membrane too thin"
-                        Case CType(6, CompoundStructureError)
+                        Case CompoundStructureError.OuterLayerTooThin
                             errorReason = "because the outer layer is too thin"
-                        Case CType(14, CompoundStructureError)
+                        Case CompoundStructureError.ZeroThicknessLayer
                             errorReason = "because layer thickness can't be zero"
                         ' Error codes not listed give an empty reason, but the warning is still
                         ' raised.
@@ -602,7 +602,7 @@ Partial Module modImportNew
 
     Friend Function GetMaterialType(ByVal propElem As PropertySetElement) As StructuralAssetClass
         If propElem Is Nothing Then Return StructuralAssetClass.Undefined
-        Dim addParam As Parameter = propElem.Parameter(CType(-1150464, BuiltInParameter)) 'structural asset class parameter
+        Dim addParam As Parameter = propElem.Parameter(BuiltInParameter.PHY_MATERIAL_PARAM_CLASS) 'structural asset class parameter
         If addParam Is Nothing Then Return StructuralAssetClass.Undefined
         Return CType(addParam.AsInteger, StructuralAssetClass)
     End Function

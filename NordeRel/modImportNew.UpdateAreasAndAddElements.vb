@@ -11,7 +11,7 @@ Partial Module modImport
                                             ByVal logIt As Boolean) As List(Of Integer)
         UpdateOneRevitAreaLoad = Nothing
         Dim modelText As String = ""
-        Dim paramElemAreaLoads As Parameter = anAreaLoad.Parameter(CType(-1015083, BuiltInParameter))
+        Dim paramElemAreaLoads As Parameter = anAreaLoad.Parameter(BuiltInParameter.LOAD_COMMENTS)
         If paramElemAreaLoads IsNot Nothing Then modelText = paramElemAreaLoads.AsString
         Dim nIndex As List(Of Integer) = AutodeskModel.GetRevitAreaLoadIndices(anAreaLoad.Id.IntegerValue,
                         anAreaLoad.UniqueId, modelText)
