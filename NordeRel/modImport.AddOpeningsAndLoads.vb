@@ -351,7 +351,7 @@ Partial Module modImport
                 localPointLoad.LoadCaseId = loadCaseElementId
             End If
 
-            ' The parameter is fetched by a built-in id cast from an integer. If the new load has
+            ' The parameter is fetched by its built-in id. If the new load has
             ' no such parameter, or the import carries no ETABSGUID, the load is kept without it
             ' and no warning is raised.
             Dim etabsGUIDParameter As Parameter = localPointLoad.Parameter(BuiltInParameter.LOAD_COMMENTS)
