@@ -118,8 +118,8 @@ Module modXMLWriter
             With node
                 wWriter.WriteStartElement(GetXMLFriendlyName(.Name)) 'start of node
                 ' The nature is used unchanged as the element name, so it must already be a valid
-                ' XML name.
-                wWriter.WriteElementString(.nature, GetXMLFriendlyText(.msg))
+                ' XML name. The writer escapes the message text itself.
+                wWriter.WriteElementString(.nature, .msg)
                 If .RevitElementID.Count > 0 Then
                     Dim listlUB As String = ""
                     Dim ctr As Integer = 0

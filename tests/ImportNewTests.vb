@@ -75,6 +75,7 @@ Public Class ImportNewTests
         Dim exr As String = Export(Sub()
                                        modExport.RevitProjectLines(1).Section.Name = "W99X999"
                                        modExport.RevitProjectLines(9).Section.Name = "XYZ99"
+                                       modExport.RevitProjectLines(5).Section.Name = "C&S 12""X24"""
                                    End Sub)
         Dim doc As Document = RevitHost.Program.OpenProject(Path.Combine(Path.GetDirectoryName(exr), "New.rvt"))
         Assert.Equal(Result.Succeeded, Import(doc, exr).Result)
@@ -83,6 +84,9 @@ Public Class ImportNewTests
         Dim log As String = File.ReadAllText(Path.ChangeExtension(exr, "EXRlog"))
         Assert.Contains("Replacing unavailable 'W99X999' with default  type '12 x 18'", log)
         Assert.Contains("Replacing unavailable 'XYZ99' with default  type '12 x 24'", log)
+        ' The report (Model.xml) holds the warning's text as it is.
+        Assert.Contains("Replacing unavailable 'C&S 12""X24""' with default  type '12 x 24'",
+                        Xml.Linq.XDocument.Load(Path.ChangeExtension(exr, "xml")).Descendants("Issue").Select(Function(e) e.Value))
     End Sub
 
     ''' <summary>A beam rotated in the file is rotated (its cross-section rotation, which the export reads).</summary>
