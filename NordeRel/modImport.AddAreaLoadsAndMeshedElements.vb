@@ -126,7 +126,7 @@ Partial Module modImport
             ' A reference normal of about -1 on Z means the loop was read facing down. The load's
             ' Z is negated and the loop is recorded as not clockwise-positive, so the load still
             ' acts in the intended direction.
-            Dim areLoadIsHorizontal = (Math.Abs(CSIAreaLoad.RefPointZ(1)) - 1) < 0.01
+            Dim areLoadIsHorizontal = Math.Abs(Math.Abs(CSIAreaLoad.RefPointZ(1)) - 1) < 0.01
             Dim clockwiseSignPositive = True
             If Math.Abs(CSIAreaLoad.RefPointZ(1) + 1) <= 0.01 Then
                 CSILoadZ = -CSILoadZ
