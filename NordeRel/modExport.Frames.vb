@@ -34,6 +34,7 @@ Partial Module modExport
         Dim structuralAsset As Autodesk.Revit.DB.StructuralAssetClass
         Dim parameterList As List(Of String)
 
+        Dim firstMemberLine As Integer = NumberRevitProjectLines + 1
         For Each analyticalCurve As Curve In analyticalModel.GetCurves(AnalyticalCurveType.ActiveCurves)
             plinePoints = analyticalCurve.Tessellate()
             For plineIdx As Integer = 1 To plinePoints.Count - 1
@@ -125,9 +126,9 @@ Partial Module modExport
         structuralAsset = CType(Autodesk.Revit.DB.StructuralAssetClass.Undefined, Autodesk.Revit.DB.StructuralAssetClass)
         materialIdx = ExportOneMaterialFromFamilyInstanceAndModel(familyInstance, analyticalModel, structuralAsset)
 
-        ' The same material index is written to every segment from firstProjectLine to
-        ' lastProjectLine.
-        For index = firstProjectLine To lastProjectLine
+        ' The same material index is written to every segment of every curve, from the member's
+        ' first line to lastProjectLine.
+        For index = firstMemberLine To lastProjectLine
             RevitProjectLines(index).Section.MatNo = materialIdx
 
             With RevitProjectMaterials(materialIdx)
