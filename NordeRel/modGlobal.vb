@@ -24,8 +24,8 @@ Module modGlobal
     ''' The ANSI entry point is used, so the path is marshalled as an ANSI string. A return of 0
     ''' means the load failed.
     ''' </summary>
-    Declare Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As Integer
-    Declare Function FreeLibrary Lib "kernel32" (ByVal hLibModule As Integer) As Integer
+    Declare Function LoadLibrary Lib "kernel32" Alias "LoadLibraryA" (ByVal lpLibFileName As String) As IntPtr
+    Declare Function FreeLibrary Lib "kernel32" (ByVal hLibModule As IntPtr) As Integer
 
 
     Friend Const VER_PLATFORM_WIN32_NT As Integer = 2
@@ -101,12 +101,12 @@ Module modGlobal
     ''' Returns False on failure and sets hDLL to 0. The message box is suppressed when bSilent is
     ''' True. A nonzero handle is owned by the caller and released with FreeLibrary.
     ''' </summary>
-    Friend Function LoadDLL(ByVal DLL As String, ByRef hDLL As Integer, Optional ByVal bSilent As Boolean = False) As Boolean
+    Friend Function LoadDLL(ByVal DLL As String, ByRef hDLL As IntPtr, Optional ByVal bSilent As Boolean = False) As Boolean
         Dim DLLPath As String = ""
         LoadDLL = False
         DLLPath = ExecutableFilePath & DLL
         hDLL = LoadLibrary(DLLPath)
-        If (hDLL = 0) Then
+        If (hDLL = IntPtr.Zero) Then
             If Not bSilent Then MsgBox("File " & DLLPath & " Not Found!!", MsgBoxStyle.Critical)
         Else
             LoadDLL = True
